@@ -1,0 +1,46 @@
+namespace VB
+{
+    using System;
+    using System.Web;
+    using System.Web.UI;
+    using System.Web.UI.WebControls;
+    using System.Web.UI.HtmlControls;
+
+    using ActiveFile;
+
+    public class WebForm1 : System.Web.UI.Page 
+    {
+        private System.Object designerPlaceholderDeclaration;
+
+        public WebForm1()
+        {
+            this.Load += new System.EventHandler(this.Page_Load);
+        }
+
+        private void  Page_Load(object sender, System.EventArgs e) 
+        {
+          
+        }
+
+            #region Web Form Designer generated code
+            override protected void OnInit(EventArgs e)
+            {
+                //
+                // CODEGEN: This call is required by the ASP.NET Web Form Designer.
+                //
+                InitializeComponent();
+                base.OnInit(e);
+            }
+            
+            /// <summary>
+            ///		Required method for Designer support - do not modify
+            ///		the contents of this method with the code editor.
+            /// </summary>
+            [System.Diagnostics.DebuggerStepThrough()]
+            private void InitializeComponent() {    
+
+            }
+            #endregion
+
+    }
+}
