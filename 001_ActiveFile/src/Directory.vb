@@ -490,7 +490,7 @@ Err_CreateTempCLR:
 
 	Public Sub CreateTemp(ByRef Path As Object)
 		On Error GoTo Err_CreateTemp
-		Dim fio As Infomentum.FileIO = New Infomentum.FileIO
+		Dim fio As Ellebex.FileIO = New Ellebex.FileIO
 
 		' Build path object
 		If Not (Right(CStr(Path), 1) = "\" Or Right(CStr(Path), 1) = "/") Then

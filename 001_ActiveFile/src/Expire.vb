@@ -18,7 +18,7 @@ Module Expire
         ConvertToLocal = DateAdd(DateInterval.Minute, -TZinfo.Bias, CDate(Mid(GMTTime, 6, 20)))
     End Function
 
-    Public Sub CheckExpire(ByRef myScriptingContext As Object)
+    Public Sub CheckExpire(Optional ByRef myScriptingContext As Object = Nothing)
 
         ' Must run inside a request, because HttpContext.Current only exists there.
         ScriptContext.gScriptingContext = System.Web.HttpContext.Current

@@ -647,7 +647,7 @@ ErrorHandler:
         Expire.CheckExpire(oContext)
     End Sub
 
-    Private Function GetMimeType(ByVal sFName As String) As String
+    Friend Shared Function GetMimeType(ByVal sFName As String) As String
 
         Dim oReg As RegistryKey
         Dim lLen As Integer

@@ -170,7 +170,7 @@ Module Win32
             Case REG_SZ
                 ' not currently used, but here
                 ' to make this function more portable
-                lValueString = vValue & Chr$(0)
+                lValueString = vValue & Chr(0)
                 rtn = RegSetValueExString(hKey, sValueName, 0, lType, lValueString, Len(lValueString))
             Case REG_DWORD
                 lValue = CType(vValue, Integer)

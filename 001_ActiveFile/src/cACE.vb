@@ -54,6 +54,19 @@ Public Class cACE : Implements IEnumerable
         mvarLoadInProgress = LoadInProgress
     End Sub
 
+    ''' <summary>
+    ''' Fills the collection with the entries that FileIO reports for the file, without writing back.
+    ''' </summary>
+    Friend Sub fLoad()
+        Dim oConvert As New ACE
+        Dim oEntry As AccessEntry
+        fSetLoadInProgress(True)
+        For Each oEntry In New FileIO().GetAccess(mvarFileName)
+            Add(oEntry.TrusteeName, oConvert.NTPermissionsToAF(oEntry.AccessMask), oConvert.NTInheritanceToAF(oEntry.AccessMask)).fSetTrusteeType(oEntry.TrusteeType)
+        Next
+        fSetLoadInProgress(False)
+    End Sub
+
     Public Function Add(ByRef TrusteeName As String, ByRef Permissions As ACE.AF_PERMISSIONS, Optional ByRef Inheritance As Object = Nothing) As ACE
         Dim NewACE As New ACE
         NewACE.fSetLoadInProgress(mvarLoadInProgress)

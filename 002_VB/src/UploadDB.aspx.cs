@@ -68,6 +68,39 @@ namespace VB
         MyFile = null;
       }
 
+    // This method receives the posted FILE into the temporary directory and
+    // stores its name and contents in the MS Access DB
+    private void UploadToDB()
+      {
+        // Local variable declaration
+        OleDbConnection objConnection;
+        OleDbCommand cmd;
+        Post MyPost;
+        File MyFile;
+
+        // Save the posted file in the temporary directory that DownloadFromDB reads
+        MyPost = new Post();
+        string sUploadPath = "c:\\briefcase\\temp\\";
+        int iUploadMode = 2;
+        bool bCheckMacBinary = false;
+        MyPost.Upload(ref sUploadPath, ref iUploadMode, ref bCheckMacBinary);
+        MyFile = MyPost.FormInputsCLR["FILE"].File;
+
+        objConnection = new OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" + Server.MapPath("archive.mdb") + "';User Id=admin;Password=;");
+        cmd = new OleDbCommand("INSERT INTO ARCHIVE (filename, BLOB) VALUES (?, ?)", objConnection);
+        cmd.Parameters.AddWithValue("filename", MyFile.FileName);
+        cmd.Parameters.AddWithValue("BLOB", System.IO.File.ReadAllBytes(MyFile.Name));
+
+        // Open the connection and insert the row
+        objConnection.Open();
+        cmd.ExecuteNonQuery();
+        objConnection.Close();
+
+        // Delete the temporary file
+        MyFile.Delete();
+        MyFile = null;
+      }
+
       private void Page_Load(object sender, System.EventArgs e)
       {
         string Action = Strings.UCase(Request.QueryString["ACTION"]);
