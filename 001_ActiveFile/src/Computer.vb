@@ -53,6 +53,7 @@ Public Class Computer
         End Get
         Set(ByVal vData As File)
             mvarTraceFile = vData
+            mvarTraceHandle = TraceLogOpen(vData.Name)
         End Set
     End Property
 
@@ -110,6 +111,7 @@ Public Class Computer
             LoginTypeTemp = LoginType
         End If
         objFileIO.Impersonate(Domain, User, Password, LoginTypeTemp)
+        TraceLog(mvarTraceHandle, "Impersonate " & User)
         Exit Sub
 vbErrHandler:   ' Error-handling routines.
         Dim iResult As Integer
@@ -130,6 +132,7 @@ vbErrHandler:   ' Error-handling routines.
         End If
         On Error GoTo vbErrHandler
         objFileIO.EndImpersonate()
+        TraceLog(mvarTraceHandle, "EndImpersonate")
         Exit Sub
 vbErrHandler:   ' Error-handling routines.
         Dim iResult As Integer

@@ -22,6 +22,19 @@ Option Explicit On
 	Private mvarACEsInited As Boolean
 	Private mvarACEs As cACE
 
+	Public ReadOnly Property ACEs() As cACE
+		Get
+			If Not mvarACEsInited Then
+				mvarACEs.fSetFileName(mvarPhysicalName)
+				mvarACEs.fSetIsDir(True)
+				mvarACEs.fSetDirObj(Me)
+				mvarACEs.fLoad()
+				mvarACEsInited = True
+			End If
+			ACEs = mvarACEs
+		End Get
+	End Property
+
 	''' <summary>
 	''' Removes entries from index 1 until the count is zero, because cACE is 1-based. The
 	''' load-in-progress flag is held for the whole loop and cleared at the end.
@@ -141,6 +154,7 @@ Option Explicit On
 		End Get
 		Set(ByVal Value As File)
 			mvarTraceFile = Value
+			mvarTraceHandle = TraceLogOpen(Value.Name)
 		End Set
 	End Property
 
@@ -268,14 +282,15 @@ Option Explicit On
 		End If
 		mvarInited = False
 		' GetFiles returns files only, so subfolders are never part of this collection.
-		fis = DI.GetFiles
+		fis = DI.GetFiles(mvarMask)
+		TraceLog(mvarTraceHandle, "List " & mvarPhysicalName & mvarMask)
 		' Walks backwards, so the unsorted order is the reverse of GetFiles.
 		For I = fis.Length - 1 To 0 Step -1
-			strName = fis(I).ToString()
+			strName = fis(I).Name
 			If Not (strName = "." Or strName = ".." Or strName = mvarPhysicalName) Then
 				objFile = New File
 				objFile.SetTrace(mvarTraceHandle)
-				objFile.Name = mvarPhysicalName & strName
+				objFile.fSetName(mvarPhysicalName & strName)
 				mvarFiles.Add(objFile, strName, 0, 0)
 			End If
 		Next I
@@ -650,6 +665,7 @@ Err_Delete:
 		On Error GoTo Err_Create
 		mvarPath = strPath
 		mvarPhysicalName = Win32.GetPhysicalPath((Path), True)
+		If Right(mvarPhysicalName, 1) <> "\" Then mvarPhysicalName = mvarPhysicalName & "\"
 		' Paths starting with a separator are kept exactly as given.
 		If Left(mvarPath, 1) = "\" Or Left(mvarPath, 1) = "/" Then
 		Else

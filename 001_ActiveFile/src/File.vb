@@ -25,12 +25,17 @@ Imports Microsoft.Win32
             Name = mvarName
         End Get
         Set(ByVal Value As String)
-            mvarName = Win32.GetPhysicalPath(Value, False)
-            mvarInfoRead = False
-            mvarACEs = New cACE
-            mvarACEsInited = False
+            fSetName(Win32.GetPhysicalPath(Value, False))
         End Set
     End Property
+
+    ''' <summary>Takes a physical name that the library resolved itself.</summary>
+    Friend Sub fSetName(ByVal sPhysicalName As String)
+        mvarName = sPhysicalName
+        mvarInfoRead = False
+        mvarACEs = New cACE
+        mvarACEsInited = False
+    End Sub
 
     Public ReadOnly Property FileName() As String
         Get
@@ -129,7 +134,7 @@ Imports Microsoft.Win32
         Dim fio As New Ellebex.FileIO
         Dim sTemp As String
         sTemp = fio.GetTempFileName(Win32.GetPhysicalPath(CStr(Path), True), "AF")
-        Name = Left(sTemp, Len(sTemp) - 1)
+        fSetName(Left(sTemp, Len(sTemp) - 1))
     End Sub
 
     Public Sub Refresh()

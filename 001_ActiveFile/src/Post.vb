@@ -107,6 +107,7 @@ Imports Microsoft.Win32
         Set(ByVal Value As ActiveFile.File)
 
             mvarTraceFile = Value
+            mvarTraceHandle = TraceLogOpen(Value.Name)
 
         End Set
     End Property
@@ -264,6 +265,7 @@ ErrorHandler:
                 On Error Resume Next
 
                 mvarlRemainingBytes = ScriptContext.gRequest.TotalBytes
+                If Not mvarProgressBar Is Nothing Then mvarProgressBar.TotalBytes = mvarlRemainingBytes
 
                 'the request object provides form inputs and file uploads
                 'as collections, so no headers have to be parsed here.
@@ -275,6 +277,7 @@ ErrorHandler:
 
                         Case RecordType.FormInput
                             'form inputs are stored in the Request.Form collection.
+                            If mvarCodePage <> 0 Then ScriptContext.gRequest.ContentEncoding = System.Text.Encoding.GetEncoding(mvarCodePage)
                             oFormInputs = ScriptContext.gRequest.Form
 
                             sFormKeys = oFormInputs.AllKeys
@@ -282,7 +285,8 @@ ErrorHandler:
                             'for each non-file upload input,
                             For lFormCount = 0 To sFormKeys.GetUpperBound(0)
                                 sKey = sFormKeys(lFormCount)
-                                sInputValue = CStr(oFormInputs.Item(lFormCount))
+                                For Each sInputValue In oFormInputs.GetValues(lFormCount)
+                                TraceLog(mvarTraceHandle, "Input " & sKey)
 
                                 If mvarFormInputs.fExists(sKey) Then
                                     'an input with the same name already exists,
@@ -303,8 +307,9 @@ ErrorHandler:
                                     End If
 
                                     mvarFormInputs.Item(sKey).Value.fSetMulti(True)
+                                    mvarFormInputs.Item(sKey).fSetValue(sInputValue)
 
-                                End If
+                                Else
 
                                 f = New FormInput()
 
@@ -316,6 +321,9 @@ ErrorHandler:
 
                                 'set the form inputs name
                                 f.fSetName(sKey)
+
+                                End If
+                                Next
 
                             Next
 
@@ -381,6 +389,7 @@ ErrorHandler:
                                     sError = "Post.GetFormInputs - Post.Directory not Set"
                                     Err.Raise(9007, , sError)
                                 End If
+                                System.IO.Directory.CreateDirectory(Win32.GetPhysicalPath(sFileName, True))
 
 
                                 'create new file object
@@ -394,6 +403,7 @@ ErrorHandler:
                                     'temp
                                     oFile.CreateTemp(mvarDirectory.Path)
                                     sCFKey = oFile.FileName
+                                    ScriptContext.gRequest.Files(lFileIndex).SaveAs(oFile.Name)
 
                                 ElseIf sCFKey <> "" Then
                                     If mvarFileMethod = AF_UPLOAD_TYPE.AF_UPLOAD_OVERWRITE Or _
@@ -453,6 +463,9 @@ ErrorHandler:
 
                                         iPFH = CShort(FreeFile())
                                         f.File.InMemory = False
+                                        If mvarbCheckMacBinary Then
+                                            System.IO.File.WriteAllBytes(oFile.Name, MacBinDataFork(System.IO.File.ReadAllBytes(oFile.Name)))
+                                        End If
 
                                     Else
                                         iPFH = 999
@@ -460,9 +473,19 @@ ErrorHandler:
                                         f.File.EmptyFileData()
                                         f.File.Name = sValue
                                         f.File.InMemory = True
+                                        Dim bData(ScriptContext.gRequest.Files(lFileIndex).ContentLength - 1) As Byte
+                                        ScriptContext.gRequest.Files(lFileIndex).InputStream.Read(bData, 0, bData.Length)
+                                        f.File.fSetFileData(MacBinDataFork(bData))
 
                                     End If
 
+                                    TraceLog(mvarTraceHandle, "File " & vTag & " saved as " & f.File.Name)
+                                    If Not mvarProgressBar Is Nothing Then
+                                        mvarProgressBar.CurrentFile = sValue
+                                        mvarProgressBar.TotalFileBytes = lChunkID
+                                        mvarProgressBar.CurrentFileBytes = lChunkID
+                                        mvarProgressBar.CurrentBytes = lTotalFilesSize
+                                    End If
                                     lChunkID = 0
                                     mvarFormInputs.Add(f, vTag)
                                     sName = CStr(vTag)
@@ -515,7 +538,12 @@ ErrorHandler:
             FormInputsCLR = mvarFormInputs
 
             If mvarDumpHandle <> 0 Then
+                Dim bDump(ScriptContext.gRequest.TotalBytes - 1) As Byte
+                ScriptContext.gRequest.InputStream.Position = 0
+                ScriptContext.gRequest.InputStream.Read(bDump, 0, bDump.Length)
+                FilePut(mvarDumpHandle, bDump)
                 FileClose(CInt(mvarDumpHandle))
+                mvarDumpHandle = 0
             End If
 
 
@@ -523,6 +551,7 @@ ErrorHandler:
             oFile = Nothing
             FileClose(CInt(iPFH))
 
+            TraceLogClose(mvarTraceHandle)
             mvarTraceHandle = 0
 
             Exit Property
@@ -543,6 +572,7 @@ ErrorHandler:
                 FileClose(CInt(iPFH))
             End If
 
+            TraceLogClose(mvarTraceHandle)
             mvarTraceHandle = 0
             On Error GoTo 0
             Err.Raise(eNumber, , sError)
@@ -569,6 +599,25 @@ ErrorHandler:
             mvarbMacBinCheckLet = True
         End Set
     End Property
+
+    ''' <summary>
+    ''' When CheckMacBinary is on and the bytes are a MacBinary file (a 128-byte header giving
+    ''' the fork lengths), returns its data fork; otherwise the bytes as they are.
+    ''' </summary>
+    Private Function MacBinDataFork(ByVal bData() As Byte) As Byte()
+        mvarbIsMacBin = False
+        If mvarbCheckMacBinary And bData.Length >= 128 Then
+            If bData(0) = 0 And bData(1) >= 1 And bData(1) <= 63 And bData(74) = 0 And bData(82) = 0 Then
+                mvarlDataForkLength = (CInt(bData(83)) << 24) Or (CInt(bData(84)) << 16) Or (CInt(bData(85)) << 8) Or bData(86)
+                mvarbResourceFork = (bData(87) Or bData(88) Or bData(89) Or bData(90)) <> 0
+                mvarbIsMacBin = mvarlDataForkLength >= 0 And mvarlDataForkLength <= bData.Length - 128
+            End If
+        End If
+        If Not mvarbIsMacBin Then Return bData
+        Dim bFork(mvarlDataForkLength - 1) As Byte
+        Array.Copy(bData, 128, bFork, 0, mvarlDataForkLength)
+        Return bFork
+    End Function
 
     Private Sub Cleanup()
 

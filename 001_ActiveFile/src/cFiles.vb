@@ -49,6 +49,7 @@ Imports System.Web
 
     End Property
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
+        GetEnumerator = mCol.GetEnumerator
 
     End Function
 

@@ -226,7 +226,7 @@ Imports VB = Microsoft.VisualBasic
         ScriptContext.gApplication.Application.Item(mvarAppPrefix + "POOLSIZE") = PoolSize
 
         'if next id is empty set it to 1
-        If IsDBNull(ScriptContext.gApplication.Application.Item(mvarAppPrefix + "NEXT")) Then
+        If IsNothing(ScriptContext.gApplication.Application.Item(mvarAppPrefix + "NEXT")) Then
             ScriptContext.gApplication.Application.Item(mvarAppPrefix + "NEXT") = 1
         ElseIf (ScriptContext.gApplication.Application.Item(mvarAppPrefix + "NEXT") > PoolSize) Then
             ' Wraps the counter: with PoolSize 500, the 501st call returns AFPROGRESSBAR1 again,
