@@ -237,7 +237,10 @@ Public Class ACE
 		End Get
 	End Property
 
-	Public WriteOnly Property Inheritance() As ActiveFile.ACE.AF_INHERITS
+	Public Property Inheritance() As ActiveFile.ACE.AF_INHERITS
+		Get
+			Inheritance = mvarInheritance
+		End Get
 		Set(ByVal Value As ActiveFile.ACE.AF_INHERITS)
             On Error GoTo ErrHandler
 
