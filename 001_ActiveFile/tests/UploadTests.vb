@@ -121,7 +121,7 @@ Public Class UploadTests
         mac(90) = 4
         Hello.CopyTo(mac, 128)
         Dim context = Site.BeginPost({("n", "caf" & ChrW(&HE9))}, {("FILE", "a.txt", mac)})
-        Dim bar As New ProgressBar()
+        Dim bar As New ProgressBar() With {.AppPrefix = "UPLOAD"}
         Dim id = bar.GetID()
         Dim dump As New File(), trace As New File()
         dump.Name = folder & "/dump.bin"
