@@ -61,10 +61,10 @@ Imports System.IO.Compression
         Dim eLevel As CompressionLevel
 
         If mvarZip Is Nothing Then
-            mvarArchiveName = Win32.GetPhysicalPath(ArchiveName, False)
+            mvarArchiveName = Path.GetFullPath(Win32.GetPhysicalPath(ArchiveName, False))
             mvarWorkName = mvarArchiveName
             If mvarTempDirectory <> "" Then
-                mvarWorkName = Win32.GetPhysicalPath(mvarTempDirectory, True).TrimEnd("\"c, "/"c) & "\" & Win32.GetDirectoryFromPath(mvarArchiveName, False)
+                mvarWorkName = Win32.GetPhysicalPath(mvarTempDirectory, True).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar & Win32.GetDirectoryFromPath(mvarArchiveName, False)
                 If System.IO.File.Exists(mvarArchiveName) Then System.IO.File.Copy(mvarArchiveName, mvarWorkName, True)
             End If
             mvarZip = New ZipArchive(New FileStream(mvarWorkName, FileMode.OpenOrCreate), ZipArchiveMode.Update)

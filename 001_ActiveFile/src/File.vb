@@ -29,9 +29,12 @@ Imports Microsoft.Win32
         End Set
     End Property
 
-    ''' <summary>Takes a physical name that the library resolved itself.</summary>
+    ''' <summary>
+    ''' Takes a physical name that the library resolved itself, made full: where there are no
+    ''' drives, a drive path is relative to the working folder.
+    ''' </summary>
     Friend Sub fSetName(ByVal sPhysicalName As String)
-        mvarName = sPhysicalName
+        mvarName = System.IO.Path.GetFullPath(sPhysicalName)
         mvarInfoRead = False
         mvarACEs = New cACE
         mvarACEsInited = False

@@ -34,7 +34,7 @@ Public Class ArchiveTests
         archive = New Archive()
         Dim sTemp = folder
         archive.TempDirectory = archive.CreateTempDir(sTemp)
-        Assert.True(IO.Directory.Exists(archive.TempDirectory))
+        Assert.Equal(archive.TempDirectory.TrimEnd("/"c), Assert.Single(IO.Directory.GetDirectories(folder)))
         sFile = folder & "/c.txt"
         archive.AddCLR(sZip, sFile, False, False, 0, False)
         archive.CloseArchive()

@@ -120,7 +120,7 @@ Public Class DirectoryTests
         IO.File.WriteAllText(Site.Root & "docs/v.txt", "v")
         Dim d As New ActiveFile.Directory()
         d.Path = "docs"
-        Assert.Equal(Site.Root & "docs\v.txt", d.files(1).Name)
+        Assert.Equal(Site.Root & "docs/v.txt", d.files(1).Name)
         d.Path = "/docs"
         Assert.Equal("v.txt", d.files(1).FileName)
         d.Path = Site.Root & "docs"

@@ -10,7 +10,7 @@ Public Class FileTests
         Dim d As New ActiveFile.Directory()
         d.Path = folder
         Dim f = d.files(1)
-        Assert.Equal(folder & "\photo.jpg", f.Name)
+        Assert.Equal(folder & "/photo.jpg", f.Name)
         Assert.Equal("photo.jpg", f.FileName)
         Assert.Equal(".jpg", f.FileExtension)
         Assert.Equal(8, f.Size)

@@ -88,10 +88,12 @@ Public Class UploadTests
 
     <Fact>
     Public Sub TheUploadFolderIsCreatedWhenMissing()
-        Dim folder = Site.Root & "new-" & Guid.NewGuid().ToString("N") & "/inner"
+        ' As the archive page names it: a drive folder of the working folder, two levels new.
+        Dim folder = "c:\new-" & Guid.NewGuid().ToString("N") & "\inner\"
+        IO.Directory.CreateDirectory("c:")
         Site.BeginPost({}, {("FILE", "a.txt", Hello)})
         Upload(folder, Post.AF_UPLOAD_TYPE.AF_UPLOAD_OVERWRITE)
-        Assert.Equal("hello", IO.File.ReadAllText(folder & "/a.txt"))
+        Assert.Equal("hello", IO.File.ReadAllText(folder.Replace("\", "/") & "a.txt"))
     End Sub
 
     <Fact>

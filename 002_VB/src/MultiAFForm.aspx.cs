@@ -31,7 +31,7 @@ namespace VB
 
         // General utility variables
         string sPath;
-        string sRootpath = "UploadDir";
+        string sRootpath = "uploadDir";
         string sLookupKey = "all";
 
         private System.Object designerPlaceholderDeclaration;
@@ -213,6 +213,7 @@ namespace VB
               // Get and display the root directory for the specific CurDir/user
               sPath =  Server.MapPath(sRootpath) + "\\" + Session["mydir"];
               Session["CurDir"] = sPath;
+              System.IO.Directory.CreateDirectory(sPath);
 
             }
 
@@ -314,8 +315,9 @@ namespace VB
         // Returns true if the path lies within the upload root directory
         private bool IsInsideRoot(string sFullPath)
         {
-            string sRoot = System.IO.Path.GetFullPath(Server.MapPath(sRootpath)).TrimEnd('\\') + "\\";
-            string sCandidate = System.IO.Path.GetFullPath(sFullPath).TrimEnd('\\') + "\\";
+            char cSep = System.IO.Path.DirectorySeparatorChar;
+            string sRoot = System.IO.Path.GetFullPath(Server.MapPath(sRootpath)).TrimEnd(cSep) + cSep;
+            string sCandidate = System.IO.Path.GetFullPath(sFullPath).TrimEnd(cSep) + cSep;
             return sCandidate.StartsWith(sRoot, StringComparison.OrdinalIgnoreCase);
         }
 
@@ -329,7 +331,7 @@ namespace VB
             if(System.IO.File.Exists(Session["CurDir"] + "\\myzip.zip") == false)
                 MyArchive.CreateArchive((string)Session["CurDir"], Session["CurDir"] + "\\myzip.zip");
 
-            Response.Redirect("Multiafform.aspx");
+            Response.Redirect("MultiAFForm.aspx");
 
         }
     }

@@ -23,7 +23,9 @@ Public Class FileIO
     Private Shared ReadOnly Entries As New Dictionary(Of String, List(Of AccessEntry))
 
     Public Function GetTempFileName(ByVal Path As String, ByVal Prefix As String) As String
-        If Not (Path.EndsWith("\") Or Path.EndsWith("/")) Then Path = Path & "\"
+        ' The path as this machine writes it: Mono makes no folder from a "\" path.
+        Path = Path.Replace("\"c, System.IO.Path.DirectorySeparatorChar)
+        If Not Path.EndsWith(System.IO.Path.DirectorySeparatorChar) Then Path = Path & System.IO.Path.DirectorySeparatorChar
         Dim rnd As New Random()
         Do
             Dim sName As String = Path & Prefix & Hex(rnd.Next(1, &HFFFF)) & ".tmp"
