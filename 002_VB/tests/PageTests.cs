@@ -1,0 +1,172 @@
+using System;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Net.Http.Headers;
+using System.Text;
+using System.Threading;
+using Xunit;
+
+namespace VB.Tests
+{
+    // A browser with a session of its own, against the site that host/start.sh runs.
+    public class Browser
+    {
+        public static readonly string Url = Environment.GetEnvironmentVariable("SITE_URL") ?? "http://127.0.0.1:8080";
+        static readonly string Repo = FindRepo(AppDomain.CurrentDomain.BaseDirectory);
+        public static readonly string UploadDir = Path.Combine(Repo, "002_VB", "src", "uploadDir");
+        public static readonly string Briefcase = Path.Combine(Repo, "run", "c:", "Briefcase");
+
+        readonly HttpClient client = new HttpClient(new HttpClientHandler { CookieContainer = new CookieContainer(), AllowAutoRedirect = false }) { BaseAddress = new Uri(Url) };
+
+        static string FindRepo(string dir) => Directory.Exists(Path.Combine(dir, "002_VB")) ? dir : FindRepo(Path.GetDirectoryName(dir.TrimEnd('/')));
+
+        // A page that shows the trial reminder is refreshed once its minute has passed, as the reminder asks.
+        HttpResponseMessage Send(Func<HttpRequestMessage> request)
+        {
+            while (true)
+            {
+                var response = client.SendAsync(request()).Result;
+                if (!response.Content.ReadAsStringAsync().Result.Contains("Trial Edition Reminder")) return response;
+                Thread.Sleep((61 - DateTime.Now.Second) * 1000);
+            }
+        }
+
+        public HttpResponseMessage Get(string path) => Send(() => new HttpRequestMessage(HttpMethod.Get, path));
+
+        public string Text(string path)
+        {
+            var response = Get(path);
+            Assert.Equal(HttpStatusCode.OK, response.StatusCode);
+            return response.Content.ReadAsStringAsync().Result;
+        }
+
+        public HttpResponseMessage PostFile(string path, string name, byte[] bytes) => Send(() =>
+        {
+            var file = new ByteArrayContent(bytes);
+            file.Headers.ContentDisposition = new ContentDispositionHeaderValue("form-data") { Name = "\"FILE\"", FileName = "\"" + name + "\"" };
+            var form = new MultipartFormDataContent { file };
+            return new HttpRequestMessage(HttpMethod.Post, path) { Content = form };
+        });
+
+        // A new folder under the upload root holding the given files, each with its name as content.
+        public static string NewFolder(params string[] files)
+        {
+            string name = "t" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string folder = Path.Combine(UploadDir, name);
+            Directory.CreateDirectory(folder);
+            foreach (var f in files) File.WriteAllText(Path.Combine(folder, f), f);
+            return name;
+        }
+    }
+
+    public class MultiAFFormTests
+    {
+        [Fact]
+        public void ListsTheUploadFolder()
+        {
+            string name = Browser.NewFolder();
+            Assert.Contains(">" + name + "<", new Browser().Text("/MultiAFForm.aspx"));
+        }
+
+        [Fact]
+        public void StepsIntoAFolderAndDownloadsAFile()
+        {
+            string name = Browser.NewFolder("in.txt");
+            var b = new Browser();
+            b.Text("/MultiAFForm.aspx");
+            Assert.Contains(">in.txt<", b.Text("/MultiAFForm.aspx?action=" + name + "::Directory"));
+            var download = b.Get("/MultiAFForm.aspx?action=in.txt::File");
+            Assert.Equal("in.txt", download.Content.ReadAsStringAsync().Result);
+            Assert.Equal("text/plain", download.Content.Headers.ContentType.MediaType);
+        }
+
+        [Fact]
+        public void ADownloadOutsideTheUploadRootIsRefused()
+        {
+            var b = new Browser();
+            b.Text("/MultiAFForm.aspx");
+            string page = b.Text("/MultiAFForm.aspx?action=../web.config::File");
+            Assert.DoesNotContain("<configuration>", page);
+            Assert.Contains("Root folder", page);
+        }
+
+        [Fact]
+        public void TheRootActionListsTheSessionsOwnFolder()
+        {
+            var b = new Browser();
+            b.Text("/MultiAFForm.aspx?action=uploadDir::root");
+            string name = "root-" + Guid.NewGuid().ToString("N") + ".txt";
+            b.PostFile("/Upload.aspx", name, Encoding.ASCII.GetBytes("x"));
+            string saved = Directory.GetFiles(Browser.UploadDir, name, SearchOption.AllDirectories).Single();
+            Assert.Equal(Browser.UploadDir, Path.GetDirectoryName(Path.GetDirectoryName(saved)));
+        }
+
+        [Fact]
+        public void ZipArchivesTheCurrentFolder()
+        {
+            string name = Browser.NewFolder("a.txt", "b.txt");
+            var b = new Browser();
+            b.Text("/MultiAFForm.aspx");
+            b.Text("/MultiAFForm.aspx?action=" + name + "::Directory");
+            var response = b.Get("/MultiAFForm.aspx?action=zip::root");
+            Assert.Equal(HttpStatusCode.Found, response.StatusCode);
+            Assert.EndsWith("/MultiAFForm.aspx", response.Headers.Location.OriginalString);
+            using (var zip = ZipFile.OpenRead(Path.Combine(Browser.UploadDir, name, "myzip.zip")))
+                Assert.Equal(new[] { "a.txt", "b.txt" }, zip.Entries.Select(e => e.FullName).OrderBy(n => n));
+        }
+
+        [Fact]
+        public void UploadSavesIntoTheCurrentFolderAndReturns()
+        {
+            string name = Browser.NewFolder();
+            var b = new Browser();
+            b.Text("/MultiAFForm.aspx");
+            b.Text("/MultiAFForm.aspx?action=" + name + "::Directory");
+            var response = b.PostFile("/Upload.aspx", "up.txt", Encoding.ASCII.GetBytes("uploaded"));
+            Assert.Equal(HttpStatusCode.Found, response.StatusCode);
+            Assert.Equal("MultiAFForm.aspx?action=uploadDir::root", response.Headers.Location.OriginalString);
+            Assert.Equal("uploaded", File.ReadAllText(Path.Combine(Browser.UploadDir, name, "up.txt")));
+        }
+    }
+
+    public class OtherPageTests
+    {
+        [Fact]
+        public void MultiAFFormJVMListsTheUploadRoot()
+        {
+            string name = Browser.NewFolder();
+            var b = new Browser();
+            b.Text("/MultiAFFormJVM.aspx");
+            Assert.Contains(">" + name + "<", b.Text("/MultiAFFormJVM.aspx?action=uploadDir::root"));
+        }
+
+        [Fact]
+        public void UploadArchiveAddsTheFileToTheUsersZip()
+        {
+            string name = "z" + Guid.NewGuid().ToString("N").Substring(0, 8) + ".txt";
+            var response = new Browser().PostFile("/UploadArchive.aspx?ACTION=post", name, Encoding.ASCII.GetBytes("zipped"));
+            Assert.Equal(HttpStatusCode.Found, response.StatusCode);
+            Assert.EndsWith("/AFArchive.aspx", response.Headers.Location.OriginalString);
+            using (var zip = ZipFile.OpenRead(Path.Combine(Browser.Briefcase, "asft.zip")))
+                Assert.Equal(6, zip.GetEntry(name).Length);
+        }
+
+        [Fact]
+        public void UploadDBWithoutAnActionReturnsToAFDBase()
+        {
+            var response = new Browser().Get("/UploadDB.aspx");
+            Assert.Equal(HttpStatusCode.Found, response.StatusCode);
+            Assert.EndsWith("/AFDBase.aspx", response.Headers.Location.OriginalString);
+            Assert.Contains("UploadDB.aspx?ACTION=POST", new Browser().Text("/AFDBase.aspx"));
+        }
+
+        [Fact]
+        public void WebForm1Renders()
+        {
+            Assert.Contains("<form", new Browser().Text("/WebForm1.aspx"));
+        }
+    }
+}
