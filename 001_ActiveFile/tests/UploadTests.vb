@@ -89,11 +89,12 @@ Public Class UploadTests
     <Fact>
     Public Sub TheUploadFolderIsCreatedWhenMissing()
         ' As the archive page names it: a drive folder of the working folder, two levels new.
-        Dim folder = "c:\new-" & Guid.NewGuid().ToString("N") & "\inner\"
+        Dim top = "c:\new-" & Guid.NewGuid().ToString("N")
         IO.Directory.CreateDirectory("c:")
         Site.BeginPost({}, {("FILE", "a.txt", Hello)})
-        Upload(folder, Post.AF_UPLOAD_TYPE.AF_UPLOAD_OVERWRITE)
-        Assert.Equal("hello", IO.File.ReadAllText(folder.Replace("\", "/") & "a.txt"))
+        Upload(top & "\inner\", Post.AF_UPLOAD_TYPE.AF_UPLOAD_OVERWRITE)
+        Assert.Equal("hello", IO.File.ReadAllText(top.Replace("\", "/") & "/inner/a.txt"))
+        IO.Directory.Delete(top.Replace("\", "/"), True)
     End Sub
 
     <Fact>
