@@ -25,10 +25,7 @@ Option Explicit On
 	Public ReadOnly Property ACEs() As cACE
 		Get
 			If Not mvarACEsInited Then
-				mvarACEs.fSetFileName(mvarPhysicalName)
-				mvarACEs.fSetIsDir(True)
-				mvarACEs.fSetDirObj(Me)
-				mvarACEs.fLoad()
+				mvarACEs.fLoad(mvarPhysicalName, True, Me)
 				mvarACEsInited = True
 			End If
 			ACEs = mvarACEs

@@ -113,10 +113,7 @@ Imports Microsoft.Win32
     Public ReadOnly Property ACEs() As cACE
         Get
             If Not mvarACEsInited Then
-                mvarACEs.fSetFileName(mvarName)
-                mvarACEs.fSetIsDir(False)
-                mvarACEs.fSetFileObj(Me)
-                mvarACEs.fLoad()
+                mvarACEs.fLoad(mvarName, False, Me)
                 mvarACEsInited = True
             End If
             ACEs = mvarACEs

@@ -55,11 +55,15 @@ Public Class cACE : Implements IEnumerable
     End Sub
 
     ''' <summary>
-    ''' Fills the collection with the entries that FileIO reports for the file, without writing back.
+    ''' Binds the collection to its file or folder and owner, and fills it with the entries that
+    ''' FileIO reports for that path, without writing back.
     ''' </summary>
-    Friend Sub fLoad()
+    Friend Sub fLoad(ByVal FileName As String, ByVal bDir As Boolean, ByVal Owner As Object)
         Dim oConvert As New ACE
         Dim oEntry As AccessEntry
+        fSetFileName(FileName)
+        fSetIsDir(bDir)
+        If bDir Then fSetDirObj(Owner) Else fSetFileObj(Owner)
         fSetLoadInProgress(True)
         For Each oEntry In New FileIO().GetAccess(mvarFileName)
             Add(oEntry.TrusteeName, oConvert.NTPermissionsToAF(oEntry.AccessMask), oConvert.NTInheritanceToAF(oEntry.AccessMask)).fSetTrusteeType(oEntry.TrusteeType)
