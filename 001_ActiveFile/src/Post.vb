@@ -389,7 +389,7 @@ ErrorHandler:
                                     sError = "Post.GetFormInputs - Post.Directory not Set"
                                     Err.Raise(9007, , sError)
                                 End If
-                                System.IO.Directory.CreateDirectory(Replace(Win32.GetPhysicalPath(sFileName, True), "\", System.IO.Path.DirectorySeparatorChar))
+                                System.IO.Directory.CreateDirectory(Win32.GetPhysicalPath(sFileName, True))
 
 
                                 'create new file object

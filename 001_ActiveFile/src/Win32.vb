@@ -336,6 +336,8 @@ QueryTypeError:
                 ' If everything is OK, set the NewPath to the InPath and return. Do not do further processing
                 ' since the path is most likely an absolute path.
                 GetPhysicalPath = InPath
+                ' Where there are no drives, a drive path is relative to the working folder: made full.
+                If Mid(InPath, 2, 1) = ":" Then GetPhysicalPath = System.IO.Path.GetFullPath(Replace(InPath, "\", "/"))
                 Exit Function
             End If
 

@@ -103,6 +103,24 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
+    Public Sub FoldersOnADrivePathAreMadeOnTheDrive()
+        ' As the pages name them: a drive folder, here a folder "c:" of the working folder.
+        Site.Begin()
+        Dim top = "c:\drive-" & Guid.NewGuid().ToString("N")
+        Dim onDisk = IO.Path.GetFullPath(top.Replace("\", "/"))
+        Dim d As New ActiveFile.Directory()
+        d.Create(top & "\made", True)
+        Assert.True(IO.Directory.Exists(onDisk & "/made"))
+        d.CreateTemp(top)
+        Assert.True(d.ExistsCLR())
+        d.Rename_Renamed(top & "\renamed")
+        Assert.True(IO.Directory.Exists(onDisk & "/renamed"))
+        d.Delete(True)
+        Assert.Equal({onDisk & "/made"}, IO.Directory.GetDirectories(onDisk))
+        IO.Directory.Delete(onDisk, True)
+    End Sub
+
+    <Fact>
     Public Sub AttributesAreSetAndReadBack()
         Site.Begin()
         Dim d As New ActiveFile.Directory()
