@@ -277,8 +277,8 @@ ErrorHandler:
 
                         Case RecordType.FormInput
                             'form inputs are stored in the Request.Form collection.
-                            If mvarCodePage <> 0 Then ScriptContext.gRequest.ContentEncoding = System.Text.Encoding.GetEncoding(mvarCodePage)
                             oFormInputs = ScriptContext.gRequest.Form
+                            If mvarCodePage <> 0 Then oFormInputs = CodePageForm()
 
                             sFormKeys = oFormInputs.AllKeys
 
@@ -422,7 +422,7 @@ ErrorHandler:
                                         End If
 
                                         'write the contents of the upload to its final filename
-                                        ScriptContext.gRequest.Files(lFileIndex).SaveAs(mvarDirectory.Path & sCFKey)
+                                        ScriptContext.gRequest.Files(lFileIndex).SaveAs(oFile.Name)
                                         ScriptContext.gRequest.Files(lFileIndex).InputStream.Close()
 
                                         'versions
@@ -538,10 +538,7 @@ ErrorHandler:
             FormInputsCLR = mvarFormInputs
 
             If mvarDumpHandle <> 0 Then
-                Dim bDump(ScriptContext.gRequest.TotalBytes - 1) As Byte
-                ScriptContext.gRequest.InputStream.Position = 0
-                ScriptContext.gRequest.InputStream.Read(bDump, 0, bDump.Length)
-                FilePut(mvarDumpHandle, bDump)
+                FilePut(mvarDumpHandle, RawBody())
                 FileClose(CInt(mvarDumpHandle))
                 mvarDumpHandle = 0
             End If
@@ -617,6 +614,35 @@ ErrorHandler:
         Dim bFork(mvarlDataForkLength - 1) As Byte
         Array.Copy(bData, 128, bFork, 0, mvarlDataForkLength)
         Return bFork
+    End Function
+
+    ''' <summary>The request's body as the client sent it.</summary>
+    Private Function RawBody() As Byte()
+        Dim bBody(ScriptContext.gRequest.TotalBytes - 1) As Byte
+        ScriptContext.gRequest.InputStream.Position = 0
+        ScriptContext.gRequest.InputStream.Read(bBody, 0, bBody.Length)
+        Return bBody
+    End Function
+
+    ''' <summary>
+    ''' The text inputs of the multipart body, their values decoded with CodePage: a page has the
+    ''' request's own Form decoded before the library runs. The parts are found in the body read as
+    ''' ISO-8859-1, one character a byte.
+    ''' </summary>
+    Private Function CodePageForm() As NameValueCollection
+        Dim oBytes As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+        Dim sBody As String = oBytes.GetString(RawBody())
+        Dim sPart As String
+        Dim sHead As String
+        CodePageForm = New NameValueCollection
+        ' Each part follows the delimiter that opens the body, and ends before the CRLF of the next.
+        For Each sPart In Split(vbCrLf & sBody, vbCrLf & Left(sBody, InStr(sBody, vbCrLf) - 1))
+            sHead = Left(sPart, InStr(sPart, vbCrLf & vbCrLf))
+            If sHead <> "" And InStr(sHead, "filename=") = 0 Then
+                CodePageForm.Add(System.Text.RegularExpressions.Regex.Match(sHead, "name=""([^""]*)""").Groups(1).Value, _
+                    System.Text.Encoding.GetEncoding(mvarCodePage).GetString(oBytes.GetBytes(Mid(sPart, Len(sHead) + 4))))
+            End If
+        Next
     End Function
 
     Private Sub Cleanup()

@@ -20,12 +20,17 @@ Public Class UploadTests
         Assert.Equal("a.txt", f.Value.Item())
     End Sub
 
+    ''' <summary>The folder as a virtual path of the site.</summary>
+    Private Shared Function Virtual(folder As String) As String
+        Return "/" & IO.Path.GetFileName(folder)
+    End Function
+
     <Fact>
     Public Sub OverwriteReplacesTheFile()
         Dim folder = Site.NewFolder("up")
         IO.File.WriteAllText(folder & "/a.txt", "old content")
         Site.BeginPost({}, {("FILE", "a.txt", Hello)})
-        Dim f = Upload(folder, Post.AF_UPLOAD_TYPE.AF_UPLOAD_OVERWRITE)("FILE")
+        Dim f = Upload(Virtual(folder), Post.AF_UPLOAD_TYPE.AF_UPLOAD_OVERWRITE)("FILE")
         Assert.Equal("hello", IO.File.ReadAllText(folder & "/a.txt"))
         Assert.Equal("a.txt", f.File.FileName)
         Assert.Equal(5, f.File.Size)
@@ -45,12 +50,14 @@ Public Class UploadTests
     End Sub
 
     <Fact>
-    Public Sub ErrorIfExistsRaises9029()
+    Public Sub ErrorIfExistsSavesANewFileAndRaises9029ForAnExistingOne()
         Dim folder = Site.NewFolder("up")
-        IO.File.WriteAllText(folder & "/a.txt", "old")
         Site.BeginPost({}, {("FILE", "a.txt", Hello)})
-        Assert.Equal(9029, Site.ErrorNumber(Sub() Upload(folder, Post.AF_UPLOAD_TYPE.AF_UPLOAD_ERRORIFEXISTS)))
-        Assert.Equal("old", IO.File.ReadAllText(folder & "/a.txt"))
+        Upload(Virtual(folder), Post.AF_UPLOAD_TYPE.AF_UPLOAD_ERRORIFEXISTS)
+        Assert.Equal("hello", IO.File.ReadAllText(folder & "/a.txt"))
+        Site.BeginPost({}, {("FILE", "a.txt", Encoding.ASCII.GetBytes("new"))})
+        Assert.Equal(9029, Site.ErrorNumber(Sub() Upload(Virtual(folder), Post.AF_UPLOAD_TYPE.AF_UPLOAD_ERRORIFEXISTS)))
+        Assert.Equal("hello", IO.File.ReadAllText(folder & "/a.txt"))
     End Sub
 
     <Fact>
@@ -124,6 +131,8 @@ Public Class UploadTests
         mac(90) = 4
         Hello.CopyTo(mac, 128)
         Dim context = Site.BeginPost({("n", "caf" & ChrW(&HE9))}, {("FILE", "a.txt", mac)})
+        ' A page reads the form before the library runs.
+        Assert.Equal("caf" & ChrW(&HE9), context.Request.Form("n"))
         Dim bar As New ProgressBar() With {.AppPrefix = "UPLOAD"}
         Dim id = bar.GetID()
         Dim dump As New File(), trace As New File()
