@@ -311,9 +311,10 @@ QueryTypeError:
         End If
 
         Dim sResult As Object
-        ' A path below the site's folder, as MapPath gives it on a system with "/" paths, is physical too.
+        ' A path below the site's folder, as MapPath gives it on a system with "/" paths, is physical too,
+        ' and so is a drive path that was made full below.
         If Mid(DirName, 2, 2) = ":\" Or Mid(DirName, 2, 2) = ":/" Or Left(DirName, 1) = "\" Or Mid(DirName, 1, 2) = ".." Or InStr(DirName, "/../") _
-            Or InStr(DirName & "/", ScriptContext.gRequest.PhysicalApplicationPath) = 1 Then
+            Or InStr(DirName & "/", ScriptContext.gRequest.PhysicalApplicationPath) = 1 Or InStr(DirName, ":/") > 0 Then
             If gPathSetting = PATH_SETTINGS.PATH_UNKNOWN Then
                 rc = RegOpenKeyEx(HKEY_LOCAL_MACHINE, gAFLocation, 0&, -1, hKey)
                 rc = QueryValueEx(hKey, "AllowPaths", sResult)

@@ -113,6 +113,10 @@ Public Class DirectoryTests
         Assert.True(IO.Directory.Exists(onDisk & "/made"))
         d.CreateTemp(top)
         Assert.True(d.ExistsCLR())
+        ' The full name that the library gives back is taken as a physical path again.
+        Dim again As New ActiveFile.Directory()
+        again.Path = d.Path
+        Assert.True(again.ExistsCLR())
         d.Rename_Renamed(top & "\renamed")
         Assert.True(IO.Directory.Exists(onDisk & "/renamed"))
         d.Delete(True)
