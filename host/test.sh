@@ -5,7 +5,8 @@ set -e
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 bash host/seed-registry.sh
-dotnet test 001_ActiveFile/tests -nologo
+# With a display, as the library's Delete and Rename retries call Windows Forms.
+xvfb-run -a dotnet test 001_ActiveFile/tests -nologo
 trap 'bash host/stop.sh' EXIT
 bash host/start.sh
 dotnet test 002_VB/tests -nologo

@@ -85,7 +85,9 @@ Public Class DirectoryTests
         d.Rename_Renamed(parent & "/renamed")
         Assert.True(IO.Directory.Exists(parent & "/renamed"))
         Assert.False(IO.Directory.Exists(parent & "/new"))
-        Assert.NotEqual(0, Site.ErrorNumber(Sub() d.Delete(False)))
+        ' The file system's own error, once its retry has failed too.
+        Assert.IsAssignableFrom(Of IOException)(Record.Exception(Sub() d.Delete(False)))
+        Assert.True(d.ExistsCLR())
         d.Delete(True)
         Assert.False(IO.Directory.Exists(parent & "/renamed"))
         d.Path = parent & "/org"
