@@ -171,7 +171,8 @@ Err_Refresh:
     ''' <summary>
     ''' Sends the file through the current response. ContentType defaults to MimeType; a
     ''' DownloadName adds a Content-Disposition header, inline unless AsAttachment is True;
-    ''' ChunkSize is how many bytes are written at a time (64 KB by default).
+    ''' ChunkSize is how many bytes are sent to the client at a time (64 KB by default): each chunk
+    ''' is flushed, so what the page does next (a redirect) cannot take it back.
     ''' </summary>
     Public Sub DownloadCLR(Optional ByRef ContentType As Object = Nothing, Optional ByRef DownloadName As Object = Nothing, _
                            Optional ByRef AsAttachment As Object = Nothing, Optional ByRef ChunkSize As Object = Nothing)
@@ -200,6 +201,7 @@ Err_Refresh:
         oResponse.AddHeader("Content-Length", CStr(bData.Length))
         Do While lPos < bData.Length
             oResponse.OutputStream.Write(bData, lPos, Math.Min(lChunk, bData.Length - lPos))
+            oResponse.Flush()
             lPos += lChunk
         Loop
     End Sub

@@ -56,8 +56,10 @@ Public Class FileTests
         Dim f As New File()
         f.Name = folder & "/page.htm"
         f.DownloadCLR(Nothing, "page.htm", True, 4)
-        context.Response.Flush()
-        Assert.Equal("<p>hi</p>", Site.Output.ToString())
+        ' As UploadDB's download goes on: the file is deleted and the page redirects.
+        f.Delete()
+        Record.Exception(Sub() context.Response.Redirect("AFDBase.aspx", False))
+        Assert.StartsWith("<p>hi</p>", Site.Output.ToString())
         Assert.Equal("text/html", context.Response.ContentType)
     End Sub
 End Class
