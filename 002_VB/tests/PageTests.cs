@@ -62,6 +62,22 @@ namespace VB.Tests
         }
     }
 
+    // Removes what the page tests made in the upload folder: their folders and the sessions' own.
+    public class UploadDirCleanup : IDisposable
+    {
+        readonly string[] before = Directory.GetFileSystemEntries(Browser.UploadDir);
+
+        public void Dispose()
+        {
+            foreach (var made in Directory.GetFileSystemEntries(Browser.UploadDir).Except(before))
+                if (Directory.Exists(made)) Directory.Delete(made, true); else File.Delete(made);
+        }
+    }
+
+    [CollectionDefinition("Site")]
+    public class SiteCollection : ICollectionFixture<UploadDirCleanup> { }
+
+    [Collection("Site")]
     public class MultiAFFormTests
     {
         [Fact]
@@ -132,6 +148,7 @@ namespace VB.Tests
         }
     }
 
+    [Collection("Site")]
     public class OtherPageTests
     {
         [Fact]
