@@ -29,7 +29,7 @@ Imports System.IO.Compression
         Using oZip As New ZipArchive(New FileStream(sArchive, FileMode.CreateNew), ZipArchiveMode.Create)
             For Each sFile In System.IO.Directory.GetFiles(Win32.GetPhysicalPath(Folder, True))
                 If Path.GetFullPath(sFile) <> Path.GetFullPath(sArchive) Then
-                    AddEntry(oZip, sFile, Win32.GetDirectoryFromPath(sFile, False), CompressionLevel.Optimal)
+                    AddEntry(oZip, sFile, Path.GetFileName(Replace(sFile, "\", "/")), CompressionLevel.Optimal)
                 End If
             Next
         End Using
@@ -64,7 +64,7 @@ Imports System.IO.Compression
             mvarArchiveName = Path.GetFullPath(Win32.GetPhysicalPath(ArchiveName, False))
             mvarWorkName = mvarArchiveName
             If mvarTempDirectory <> "" Then
-                mvarWorkName = Win32.GetPhysicalPath(mvarTempDirectory, True).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar & Win32.GetDirectoryFromPath(mvarArchiveName, False)
+                mvarWorkName = Win32.GetPhysicalPath(mvarTempDirectory, True).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar & Path.GetFileName(Replace(mvarArchiveName, "\", "/"))
                 If System.IO.File.Exists(mvarArchiveName) Then System.IO.File.Copy(mvarArchiveName, mvarWorkName, True)
             End If
             mvarZip = New ZipArchive(New FileStream(mvarWorkName, FileMode.OpenOrCreate), ZipArchiveMode.Update)
@@ -75,7 +75,7 @@ Imports System.IO.Compression
             If Mid(sEntry, 2, 1) = ":" Then sEntry = Mid(sEntry, 3)
             sEntry = sEntry.TrimStart("/"c)
         Else
-            sEntry = Win32.GetDirectoryFromPath(sFile, False)
+            sEntry = Path.GetFileName(Replace(sFile, "\", "/"))
         End If
         If Level <= 0 Then
             eLevel = CompressionLevel.NoCompression

@@ -364,9 +364,9 @@ Err_List:
 		objTable.Columns.Add(objDataCol)
 		' Size
 		objDataCol = New DataColumn
-		' File lengths are written here, so each must fit an Int32. Directory rows leave this
+		' File lengths are written here, as Int64 for files over 2 GB. Directory rows leave this
 		' column DBNull.
-		objDataCol.DataType = System.Type.GetType("System.Int32")
+		objDataCol.DataType = System.Type.GetType("System.Int64")
 		objDataCol.ColumnName = "FSize"
 		objTable.Columns.Add(objDataCol)
 	End Sub
@@ -474,12 +474,15 @@ Err_Refresh:
 		Dim I As Integer
 		' The counter is read and advanced only when the key has at least one value.
 		Dim objKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot
-		objKey.OpenSubKey("JalvoVik")
+		objKey = objKey.OpenSubKey("JalvoVik", True)
 		If objKey.ValueCount > 0 Then
 			I = CInt(objKey.GetValue("TempDir"))
-			System.IO.Directory.CreateDirectory("WFAS" & I.ToString())
+			mvarPhysicalName = System.IO.Directory.CreateDirectory(System.IO.Path.Combine(mvarPhysicalName, "WFAS" & I.ToString())).FullName & "\"
+			mvarPath = mvarPhysicalName
 			objKey.SetValue("TempDir", I + 1)
 		End If
+		objKey.Close()
+		List()
 
 		' Reset ACL
 		mvarACEs = Nothing
@@ -543,6 +546,7 @@ Err_CreateTempCLR:
 		' The temp file is deleted and a folder of the same name is made. If that fails, names
 		' with suffixes "_1" to "_100" are tried in turn.
 		Kill(objTemp)
+		Err.Clear()
 		MkDir(objTemp)
 		If Err.Number Then
 			For i = 1 To 100
@@ -569,6 +573,9 @@ Err_CreateTempCLR:
 				mvarPath = mvarPath & "\"
 			End If
 		End If
+
+		' Reset directory
+		List()
 
 		' Reset ACL
 		mvarACEs = Nothing
@@ -663,11 +670,11 @@ Err_Delete:
 		mvarPath = strPath
 		mvarPhysicalName = Win32.GetPhysicalPath((Path), True)
 		If Right(mvarPhysicalName, 1) <> "\" Then mvarPhysicalName = mvarPhysicalName & "\"
-		' Paths starting with a separator are kept exactly as given.
-		If Left(mvarPath, 1) = "\" Or Left(mvarPath, 1) = "/" Then
+		' Paths ending with a separator are kept exactly as given.
+		If Right(mvarPath, 1) = "\" Or Right(mvarPath, 1) = "/" Then
 		Else
-			' Add \ at end
-			If Right(mvarPath, 1) = "/" Then
+			' Add \ at end, or / to a path starting with /
+			If Left(mvarPath, 1) = "/" Then
 				mvarPath = mvarPath & "/"
 
 			Else
@@ -703,9 +710,9 @@ Err_Create:
 		' Build path object
 		mvarPath = CStr(Path)
 		mvarPhysicalName = Win32.GetPhysicalPath(CStr(Path), True)
-		If Left(mvarPath, 1) = "\" Or Left(mvarPath, 1) = "/" Then
+		If Right(mvarPath, 1) = "\" Or Right(mvarPath, 1) = "/" Then
 		Else
-			If Right(mvarPath, 1) = "/" Then
+			If Left(mvarPath, 1) = "/" Then
 				mvarPath = mvarPath & "/"
 
 			Else
@@ -773,7 +780,9 @@ Rename:
 			newpath = Left(newpath, Len(newpath) - 1)
 		End If
 		Rename(oldpath, newpath)
-		If Left(newpath, 1) = "/" Then
+		If Right(CStr(Path), 1) = "\" Or Right(CStr(Path), 1) = "/" Then
+			mvarPath = CStr(Path)
+		ElseIf Left(CStr(Path), 1) = "/" Then
 			mvarPath = CStr(Path & "/")
 		Else
 			mvarPath = CStr(Path & "\")

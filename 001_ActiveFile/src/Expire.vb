@@ -14,7 +14,8 @@ Module Expire
         iRet = Win32.GetTimeZoneInformation(TZinfo)
         ' Mid skips the first five characters and takes 20, so "Tue, 15 Nov 1994 08:12:31 GMT"
         ' parses as "15 Nov 1994 08:12:31". Bias is UTC minus local in minutes, so a Bias of
-        ' -60 adds one hour.
+        ' -60 adds one hour. In daylight saving time (the call returns 2) DaylightBias adds to it.
+        If iRet = 2 Then TZinfo.Bias = TZinfo.Bias + TZinfo.DaylightBias
         ConvertToLocal = DateAdd(DateInterval.Minute, -TZinfo.Bias, CDate(Mid(GMTTime, 6, 20)))
     End Function
 

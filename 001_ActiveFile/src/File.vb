@@ -42,7 +42,7 @@ Imports Microsoft.Win32
 
     Public ReadOnly Property FileName() As String
         Get
-            FileName = Win32.GetDirectoryFromPath(mvarName, False)
+            FileName = System.IO.Path.GetFileName(Replace(mvarName, "\", "/"))
         End Get
     End Property
 

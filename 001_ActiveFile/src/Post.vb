@@ -371,7 +371,7 @@ ErrorHandler:
 
                                 End If
 
-                                If mvarFormInputs.fExists(sKey) Then
+                                If mvarFormInputs.fExists(vTag) Then
                                     Err.Raise(9035, , _
                                      "An Input element has the same name as the input element for the file")
 
@@ -387,6 +387,7 @@ ErrorHandler:
 
                                 If Err.Number <> 0 Then
                                     sError = "Post.GetFormInputs - Post.Directory not Set"
+                                    On Error GoTo ErrorHandler
                                     Err.Raise(9007, , sError)
                                 End If
                                 System.IO.Directory.CreateDirectory(Win32.GetPhysicalPath(sFileName, True))
@@ -436,7 +437,7 @@ ErrorHandler:
                                         'with (lFileNum) before the extension.
 
                                         While oFile.Exists
-                                            oFile.Name = mvarDirectory.Path & Left(sCFKey, sCFKey.Length - 4) & _
+                                            oFile.Name = mvarDirectory.Path & Left(sCFKey, sCFKey.Length - Len(oFile.FileExtension)) & _
                                                 "(" & lFileNum & ")" & oFile.FileExtension
                                             lFileNum += 1
 
@@ -757,6 +758,7 @@ ErrorHandler:
             sType = Nothing
         Else
             sType = CType(oTemp.GetValue("Content Type"), String)
+            oTemp.Close()
         End If
 
         If sType = Nothing Then

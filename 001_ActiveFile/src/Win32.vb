@@ -71,7 +71,7 @@ Module Win32
     Public Const STANDARD_RIGHTS_READ As Integer = (READ_CONTROL)
     Public Const SYNCHRONIZE As Integer = &H100000
 
-    Public Const KEY_READ As Boolean = ((KEY_QUERY_VALUE Or KEY_ENUMERATE_SUB_KEYS Or KEY_NOTIFY) And (Not SYNCHRONIZE))
+    Public Const KEY_READ As Integer = ((STANDARD_RIGHTS_READ Or KEY_QUERY_VALUE Or KEY_ENUMERATE_SUB_KEYS Or KEY_NOTIFY) And (Not SYNCHRONIZE))
     Public Const REG_OPTION_NON_VOLATILE As Short = 0
 
     Declare Function FormatMessage Lib "kernel32" Alias "FormatMessageA" (ByVal dwFlags As Integer, ByRef lpSource As Int64, ByVal dwMessageId As Integer, ByVal dwLanguageId As Integer, ByVal lpBuffer As String, ByVal nSize As Integer, ByRef Arguments As Integer) As Integer
@@ -244,7 +244,7 @@ QueryTypeError:
         Dim sResult As Object
         If Mid(DirName, 2, 2) = ":\" Or Mid(DirName, 2, 2) = ":/" Or Left(DirName, 1) = "\" Or Mid(DirName, 1, 2) = ".." Or InStr(DirName, "/../") Then
             If gPathSetting = PATH_SETTINGS.PATH_UNKNOWN Then
-                rc = RegOpenKeyEx(HKEY_LOCAL_MACHINE, gAFLocation, 0&, -1, hKey)
+                rc = RegOpenKeyEx(HKEY_LOCAL_MACHINE, gAFLocation, 0&, KEY_READ, hKey)
                 rc = QueryValueEx(hKey, "AllowPaths", sResult)
                 Call RegCloseKey(hKey)
                 If sResult <> "" Then
@@ -316,7 +316,7 @@ QueryTypeError:
         If Mid(DirName, 2, 2) = ":\" Or Mid(DirName, 2, 2) = ":/" Or Left(DirName, 1) = "\" Or Mid(DirName, 1, 2) = ".." Or InStr(DirName, "/../") _
             Or InStr(DirName & "/", ScriptContext.gRequest.PhysicalApplicationPath) = 1 Or InStr(DirName, ":/") > 0 Then
             If gPathSetting = PATH_SETTINGS.PATH_UNKNOWN Then
-                rc = RegOpenKeyEx(HKEY_LOCAL_MACHINE, gAFLocation, 0&, -1, hKey)
+                rc = RegOpenKeyEx(HKEY_LOCAL_MACHINE, gAFLocation, 0&, KEY_READ, hKey)
                 rc = QueryValueEx(hKey, "AllowPaths", sResult)
                 Call RegCloseKey(hKey)
                 If sResult <> "" Then
@@ -386,14 +386,14 @@ QueryTypeError:
                 FileName = InPath
             End If
         End If
-        GetDirectoryFromPath = FileName
+        GetDirectoryFromPath = DirName
     End Function
 
     Public Function CheckImpersonate() As Boolean
         Dim hKey As Integer
         Dim sResult As Object
         Dim rc As Integer
-        rc = RegOpenKeyEx(HKEY_LOCAL_MACHINE, gAFLocation, 0&, -1, hKey)
+        rc = RegOpenKeyEx(HKEY_LOCAL_MACHINE, gAFLocation, 0&, KEY_READ, hKey)
         rc = QueryValueEx(hKey, "AllowImpersonation", sResult)
         Call RegCloseKey(hKey)
         If sResult <> "" Then
@@ -497,7 +497,7 @@ QueryTypeError:
 
         Call SystemTimeToDate(GMTSystem, GMTDate)
 
-        ConvertToGMT = Format(GMTDate, "Ddd") & ", " & Format(GMTDate, "dd Mmm YYYY") & " " & Format(GMTDate, "hh:mm:ss") & " GMT"
+        ConvertToGMT = Format(GMTDate, "ddd") & ", " & Format(GMTDate, "dd MMM yyyy") & " " & Format(GMTDate, "HH:mm:ss") & " GMT"
 
     End Function
 
@@ -514,6 +514,6 @@ QueryTypeError:
     End Sub
 
     Private Sub SystemTimeToDate(ByRef system_time As SYSTEMTIME, ByRef the_date As Date)
-        the_date = Format(system_time.wMonth) & "/" & Format(system_time.wDay) & "/" & Format(system_time.wYear) & " " & Format(system_time.wHour) & ":" & Format(system_time.wMinute, "00") & ":" & Format(system_time.wSecond, "00")
+        the_date = New Date(system_time.wYear, system_time.wMonth, system_time.wDay, system_time.wHour, system_time.wMinute, system_time.wSecond)
     End Sub
 End Module

@@ -136,9 +136,8 @@ Public Class cACE : Implements IEnumerable
             objDelACE.RevokeAccess(mvarFileName, ThisACE.TrusteeName)
         End If
         mCol.Remove(vntIndexKey)
-        ' The owner reset after a removal happens only during a load, the reverse of the condition
-        ' in Add.
-        If mvarLoadInProgress = True Then
+        ' Outside a load the owner is told to reset its entries, as in Add.
+        If mvarLoadInProgress = False Then
             If mvarIsDir = True Then
                 mvarDirObj.fResetACEs()
             Else

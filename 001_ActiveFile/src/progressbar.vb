@@ -246,7 +246,7 @@ Imports VB = Microsoft.VisualBasic
         GetID = mvarProgressBarID
 
         'reset array
-        mvarArr(LBound(mvarArr) + LBound(mvarArr) + 1) = 0
+        mvarArr = New Object() {0, 0, 0, "", 0, 0}
         'reset application array
         ScriptContext.gApplication.Application.Item(mvarProgressBarID) = mvarArr
 

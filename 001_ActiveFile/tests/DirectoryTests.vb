@@ -64,7 +64,12 @@ Public Class DirectoryTests
         Dim all = d.GetDataSource("all", "*")
         Assert.Equal(4, all.Rows.Count)
         Assert.Equal("Directory", all.Rows(0)("FType"))
-        Assert.Equal(30, all.Select("FName = 'b.txt'")(0)("FSize"))
+        Assert.Equal(30L, all.Select("FName = 'b.txt'")(0)("FSize"))
+        ' A file over 2 GB, sparse on disk.
+        Using big = IO.File.Create(folder & "/big.bin")
+            big.SetLength(3L << 30)
+        End Using
+        Assert.Equal(3L << 30, d.GetDataSource("files", "big.*").Rows(0)("FSize"))
     End Sub
 
     <Fact>
@@ -94,7 +99,10 @@ Public Class DirectoryTests
         d.Delete(False)
         Assert.False(IO.Directory.Exists(parent & "/org"))
 
+        d.Path = ThreeFiles()
+        Assert.Equal(3, d.files.Count)
         d.CreateTemp(parent)
+        Assert.Equal(0, d.files.Count)
         Assert.StartsWith(parent, d.Path)
         Assert.True(d.ExistsCLR())
         Assert.Single(IO.Directory.GetDirectories(parent))
@@ -102,6 +110,9 @@ Public Class DirectoryTests
         Dim t As New ActiveFile.Directory()
         t.CreateTempCLR(parent)
         Assert.True(t.ExistsCLR())
+        ' Numbered by the registry's counter, under the given folder.
+        Assert.Equal(parent, IO.Path.GetDirectoryName(t.Path.TrimEnd("\"c)))
+        Assert.StartsWith("WFAS", IO.Path.GetFileName(t.Path.TrimEnd("\"c)))
     End Sub
 
     <Fact>
@@ -149,6 +160,8 @@ Public Class DirectoryTests
         Assert.Equal("v.txt", d.files(1).FileName)
         d.Path = Site.Root & "docs"
         Assert.Equal("v.txt", d.files(1).FileName)
+        Assert.Equal("/docs/", Win32.GetDirectoryFromPath("/docs/v.txt", False))
+        Assert.Equal("c:\docs", Win32.GetDirectoryFromPath("c:\docs", True))
         Try
             Site.SetRegistryValue("AllowPaths", "VirtualOnly")
             Assert.Equal(9030, Site.ErrorNumber(Sub() d.Path = Site.Root & "docs"))

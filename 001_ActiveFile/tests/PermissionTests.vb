@@ -27,8 +27,10 @@ Public Class PermissionTests
         Next
         Assert.Equal(1, count)
 
+        ' A removal reloads the entries, so one that another object added meanwhile shows.
+        d.ACEs.Add("root", ACE.AF_PERMISSIONS.AF_PERMIT_READ)
         again.ACEs.Remove("nobody")
-        Assert.Equal(0, again.ACEs.Count)
+        Assert.Equal("root", Assert.Single(again.ACEs.Cast(Of ACE)()).TrusteeName)
         d.Refresh()
         Assert.False(d.ACEs.Exists("nobody"))
     End Sub
