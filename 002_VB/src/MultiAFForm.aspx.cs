@@ -164,7 +164,7 @@ namespace VB
             // Concat the filename with the current directory
             string sFilePath = Session["CurDir"] + "\\" + sName.ToString();
 
-            // Only files below the upload root can be downloaded
+            // Only files below the session's own directory can be downloaded
             if (!IsInsideRoot(sFilePath))
             {
               sPath = (string)Session["CurDir"];
@@ -247,7 +247,8 @@ namespace VB
                 // Set the directory: Server.Mappath() returns the absolute
                 // pathname since the User VirtualRoot could be mapped anywhere.
                 Session["Mydir"] = GeneratePassword(2);
-                Session["CurDir"] = Server.MapPath("uploadDir");
+                Session["CurDir"] = Server.MapPath(sRootpath) + "\\" + Session["Mydir"];
+                System.IO.Directory.CreateDirectory((string)Session["CurDir"]);
               }
 
               // Default: The QueryString was empty so we wish to just list the current
@@ -312,11 +313,11 @@ namespace VB
             return (int)(BitConverter.ToUInt32(buffer, 0) % (uint)maxValue);
         }
 
-        // Returns true if the path lies within the upload root directory
+        // Returns true if the path lies within the session's own directory under the upload root
         private bool IsInsideRoot(string sFullPath)
         {
             char cSep = System.IO.Path.DirectorySeparatorChar;
-            string sRoot = System.IO.Path.GetFullPath(Server.MapPath(sRootpath)).TrimEnd(cSep) + cSep;
+            string sRoot = System.IO.Path.GetFullPath(Server.MapPath(sRootpath) + "\\" + Session["mydir"]).TrimEnd(cSep) + cSep;
             string sCandidate = System.IO.Path.GetFullPath(sFullPath).TrimEnd(cSep) + cSep;
             return sCandidate.StartsWith(sRoot, StringComparison.OrdinalIgnoreCase);
         }

@@ -56,7 +56,7 @@ namespace VB
             MyTempDir.Path = sUploadPath;
 
             // Redirect back to the return page
-            Response.Redirect((string) Session["ReturnPage"], true);
+            Response.Redirect((string) Session["ReturnPage"], false);
           }
           catch (Exception ex)
           {

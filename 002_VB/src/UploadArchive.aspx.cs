@@ -91,9 +91,14 @@ namespace VB
         MyArchive.TempDirectory = MyArchive.CreateTempDir(ref sTempDir);
         bFirstOption = false;
         bool bSecondOption = false;
-        MyArchive.AddCLR(ref sZipFile, ref TempFilename, ref bFirstOption, ref bSecondOption, 6, false);
-
-        MyArchive.CloseArchive();
+        try
+        {
+          MyArchive.AddCLR(ref sZipFile, ref TempFilename, ref bFirstOption, ref bSecondOption, 6, false);
+        }
+        finally
+        {
+          MyArchive.CloseArchive();
+        }
       }
 
       // This method demonstrates how to download an image file from the MS Access DB

@@ -48,23 +48,28 @@ namespace VB
 
         // Open the connection and execute the reader
         objConnection.Open();
-        objReader = cmd.ExecuteReader(CommandBehavior.SequentialAccess);
+        try
+        {
+          objReader = cmd.ExecuteReader(CommandBehavior.SequentialAccess);
 
-        // Read the OLE object's value from the database into a True file on disk
-        MyFile.Name = "c:\\briefcase\\temp\\" + sFilename;
-        MyFile.ExportCLR(ref objReader);
+          // Read the OLE object's value from the database into a True file on disk
+          MyFile.Name = "c:\\briefcase\\temp\\" + sFilename;
+          MyFile.ExportCLR(ref objReader);
 
-        // Force the Save As (download file) dialog box on the client
-        Response.AddHeader("Content-Disposition", "inline; filename=" + sFilename);
+          // Force the Save As (download file) dialog box on the client
+          Response.AddHeader("Content-Disposition", "inline; filename=" + sFilename);
 
-        object oParam1 = null, oParam2 = null, oParam3 = null, oParam4 = null;
-        MyFile.DownloadCLR(ref oParam1, ref oParam2, ref oParam3, ref oParam4);
+          object oParam1 = null, oParam2 = null, oParam3 = null, oParam4 = null;
+          MyFile.DownloadCLR(ref oParam1, ref oParam2, ref oParam3, ref oParam4);
+        }
+        finally
+        {
+          // Delete the temporary file
+          if (MyFile.Exists) MyFile.Delete();
 
-        // Delete the temporary file
-        MyFile.Delete();
-
-        // Close the connection
-        objConnection.Close();
+          // Close the connection
+          objConnection.Close();
+        }
         MyFile = null;
       }
 

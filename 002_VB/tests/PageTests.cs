@@ -51,11 +51,22 @@ namespace VB.Tests
             return new HttpRequestMessage(HttpMethod.Post, path) { Content = form };
         });
 
-        // A new folder under the upload root holding the given files, each with its name as content.
-        public static string NewFolder(params string[] files)
+        // The session's own folder, where MultiAFForm starts a new visitor: found by a file uploaded there.
+        public string Home()
+        {
+            Text("/MultiAFForm.aspx");
+            string marker = "home-" + Guid.NewGuid().ToString("N") + ".txt";
+            PostFile("/Upload.aspx", marker, new byte[0]);
+            string saved = Directory.GetFiles(UploadDir, marker, SearchOption.AllDirectories).Single();
+            File.Delete(saved);
+            return Path.GetDirectoryName(saved);
+        }
+
+        // A new folder in the parent holding the given files, each with its name as content.
+        public static string NewFolder(string parent, params string[] files)
         {
             string name = "t" + Guid.NewGuid().ToString("N").Substring(0, 8);
-            string folder = Path.Combine(UploadDir, name);
+            string folder = Path.Combine(parent, name);
             Directory.CreateDirectory(folder);
             foreach (var f in files) File.WriteAllText(Path.Combine(folder, f), f);
             return name;
@@ -81,18 +92,21 @@ namespace VB.Tests
     public class MultiAFFormTests
     {
         [Fact]
-        public void ListsTheUploadFolder()
+        public void ListsTheSessionsOwnFolderAndNotAnotherVisitors()
         {
-            string name = Browser.NewFolder();
-            Assert.Contains(">" + name + "<", new Browser().Text("/MultiAFForm.aspx"));
+            string other = Browser.NewFolder(Browser.UploadDir);
+            var b = new Browser();
+            string name = Browser.NewFolder(b.Home());
+            string page = b.Text("/MultiAFForm.aspx");
+            Assert.Contains(">" + name + "<", page);
+            Assert.DoesNotContain(">" + other + "<", page);
         }
 
         [Fact]
         public void StepsIntoAFolderAndDownloadsAFile()
         {
-            string name = Browser.NewFolder("in.txt");
             var b = new Browser();
-            b.Text("/MultiAFForm.aspx");
+            string name = Browser.NewFolder(b.Home(), "in.txt");
             Assert.Contains(">in.txt<", b.Text("/MultiAFForm.aspx?action=" + name + "::Directory"));
             var download = b.Get("/MultiAFForm.aspx?action=in.txt::File");
             Assert.Equal("in.txt", download.Content.ReadAsStringAsync().Result);
@@ -123,28 +137,28 @@ namespace VB.Tests
         [Fact]
         public void ZipArchivesTheCurrentFolder()
         {
-            string name = Browser.NewFolder("a.txt", "b.txt");
             var b = new Browser();
-            b.Text("/MultiAFForm.aspx");
+            string home = b.Home();
+            string name = Browser.NewFolder(home, "a.txt", "b.txt");
             b.Text("/MultiAFForm.aspx?action=" + name + "::Directory");
             var response = b.Get("/MultiAFForm.aspx?action=zip::root");
             Assert.Equal(HttpStatusCode.Found, response.StatusCode);
             Assert.EndsWith("/MultiAFForm.aspx", response.Headers.Location.OriginalString);
-            using (var zip = ZipFile.OpenRead(Path.Combine(Browser.UploadDir, name, "myzip.zip")))
+            using (var zip = ZipFile.OpenRead(Path.Combine(home, name, "myzip.zip")))
                 Assert.Equal(new[] { "a.txt", "b.txt" }, zip.Entries.Select(e => e.FullName).OrderBy(n => n));
         }
 
         [Fact]
         public void UploadSavesIntoTheCurrentFolderAndReturns()
         {
-            string name = Browser.NewFolder();
             var b = new Browser();
-            b.Text("/MultiAFForm.aspx");
+            string home = b.Home();
+            string name = Browser.NewFolder(home);
             b.Text("/MultiAFForm.aspx?action=" + name + "::Directory");
             var response = b.PostFile("/Upload.aspx", "up.txt", Encoding.ASCII.GetBytes("uploaded"));
             Assert.Equal(HttpStatusCode.Found, response.StatusCode);
             Assert.Equal("MultiAFForm.aspx?action=uploadDir::root", response.Headers.Location.OriginalString);
-            Assert.Equal("uploaded", File.ReadAllText(Path.Combine(Browser.UploadDir, name, "up.txt")));
+            Assert.Equal("uploaded", File.ReadAllText(Path.Combine(home, name, "up.txt")));
         }
     }
 
@@ -154,7 +168,7 @@ namespace VB.Tests
         [Fact]
         public void MultiAFFormJVMListsTheUploadRoot()
         {
-            string name = Browser.NewFolder();
+            string name = Browser.NewFolder(Browser.UploadDir);
             var b = new Browser();
             b.Text("/MultiAFFormJVM.aspx");
             Assert.Contains(">" + name + "<", b.Text("/MultiAFFormJVM.aspx?action=uploadDir::root"));
