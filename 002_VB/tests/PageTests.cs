@@ -127,11 +127,11 @@ namespace VB.Tests
         public void TheRootActionListsTheSessionsOwnFolder()
         {
             var b = new Browser();
-            b.Text("/MultiAFForm.aspx?action=uploadDir::root");
-            string name = "root-" + Guid.NewGuid().ToString("N") + ".txt";
-            b.PostFile("/Upload.aspx", name, Encoding.ASCII.GetBytes("x"));
-            string saved = Directory.GetFiles(Browser.UploadDir, name, SearchOption.AllDirectories).Single();
-            Assert.Equal(Browser.UploadDir, Path.GetDirectoryName(Path.GetDirectoryName(saved)));
+            string home = b.Home();
+            Assert.Equal(Browser.UploadDir, Path.GetDirectoryName(home));
+            string name = Browser.NewFolder(home);
+            b.Text("/MultiAFForm.aspx?action=" + name + "::Directory");
+            Assert.Contains(">" + name + "<", b.Text("/MultiAFForm.aspx?action=uploadDir::root"));
         }
 
         [Fact]
