@@ -211,7 +211,7 @@ namespace VB
             if (sAction.ToLower() == "root")
             {
               // Get and display the root directory for the specific CurDir/user
-              sPath =  Server.MapPath(sRootpath) + "\\" + Session["mydir"];
+              sPath = SessionRoot();
               Session["CurDir"] = sPath;
               System.IO.Directory.CreateDirectory(sPath);
 
@@ -247,7 +247,7 @@ namespace VB
                 // Set the directory: Server.Mappath() returns the absolute
                 // pathname since the User VirtualRoot could be mapped anywhere.
                 Session["Mydir"] = GeneratePassword(2);
-                Session["CurDir"] = Server.MapPath(sRootpath) + "\\" + Session["Mydir"];
+                Session["CurDir"] = SessionRoot();
                 System.IO.Directory.CreateDirectory((string)Session["CurDir"]);
               }
 
@@ -313,11 +313,17 @@ namespace VB
             return (int)(BitConverter.ToUInt32(buffer, 0) % (uint)maxValue);
         }
 
+        // The session's own directory under the upload root
+        private string SessionRoot()
+        {
+            return Server.MapPath(sRootpath) + "\\" + Session["mydir"];
+        }
+
         // Returns true if the path lies within the session's own directory under the upload root
         private bool IsInsideRoot(string sFullPath)
         {
             char cSep = System.IO.Path.DirectorySeparatorChar;
-            string sRoot = System.IO.Path.GetFullPath(Server.MapPath(sRootpath) + "\\" + Session["mydir"]).TrimEnd(cSep) + cSep;
+            string sRoot = System.IO.Path.GetFullPath(SessionRoot()).TrimEnd(cSep) + cSep;
             string sCandidate = System.IO.Path.GetFullPath(sFullPath).TrimEnd(cSep) + cSep;
             return sCandidate.StartsWith(sRoot, StringComparison.OrdinalIgnoreCase);
         }
