@@ -192,7 +192,7 @@ Option Explicit On
 	''' Uses the middle entry as pivot and parks B(Lb) in its slot while scanning. Returns the final
 	''' index of the pivot item.
 	''' </summary>
-	Private Function Partition_Renamed(ByRef A() As Object, ByRef B() As Integer, ByVal Lb As Integer, ByVal Ub As Integer) As Integer
+	Private Function Partition(ByRef A() As Object, ByRef B() As Integer, ByVal Lb As Integer, ByVal Ub As Integer) As Integer
 		Dim Pivot As Integer, PivotIndex As Integer, Up As Integer
 		Dim Tmp As Integer, PivotVal As Object
 		Dim PivotItem As Integer
@@ -221,7 +221,7 @@ Option Explicit On
 		Loop
 		B(Lb) = B(Up)
 		B(Up) = PivotItem
-		Partition_Renamed = Up
+		Partition = Up
 	End Function
 
 	' Insertion sort on A()
@@ -249,7 +249,7 @@ Option Explicit On
 				InsertSort(A, B, Lb, Ub)
 				Exit Sub
 			Else
-				Q = Partition_Renamed(A, B, Lb, Ub)
+				Q = Partition(A, B, Lb, Ub)
 				If (Q - Lb) <= (Ub - Q) Then
 					QuickSort(A, B, Lb, Q - 1)
 					Lb = Q + 1
@@ -746,14 +746,14 @@ Err_Create:
 		Err.Raise(objErrNumber,  , objErrDescription)
 	End Sub
 
-	Private Sub Class_Initialize_Renamed()
+	Private Sub Class_Initialize()
 		mvarMask = "*.*"
 	End Sub
 
 	Public Sub New()
 		mvarFiles = New cFiles
 		mvarACEs = New cACE
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
 
 	Public Function ExistsCLR() As Boolean

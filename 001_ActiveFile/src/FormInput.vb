@@ -114,7 +114,7 @@ Imports System.Web
         Expire.CheckExpire(myScriptingContext)
 
     End Function
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
 
         Expire.CheckExpire(Nothing)
     End Sub
@@ -122,7 +122,7 @@ Imports System.Web
         MyBase.New()
 
         mvarValue = New cFormValue()
-        Class_Initialize_Renamed()
+        Class_Initialize()
 
     End Sub
 End Class

@@ -713,7 +713,7 @@ ErrorHandler:
 
     End Sub
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
 
         mvarMaxFileSize = -1
         mvarMaxTotalFileSize = -1
@@ -776,6 +776,6 @@ ErrorHandler:
         mvarFormInputs = New cFormInput()
         mvarFileNumber = 0
         mvarInited = False
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 End Class 'Post

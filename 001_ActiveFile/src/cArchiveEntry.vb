@@ -44,17 +44,17 @@ Public Class cArchiveEntry : Implements IEnumerable
     End Function
 
 #Region "Class Events"
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         'creates the collection when this class is created
         mvarCol = New Collection
     End Sub
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         'destroys collection when this class is terminated
         mvarCol = Nothing
     End Sub

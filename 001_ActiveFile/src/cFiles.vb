@@ -59,7 +59,7 @@ Imports System.Web
 
     End Sub
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
 
         mCol = New Collection()
 
@@ -67,10 +67,10 @@ Imports System.Web
     End Sub
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
 
         mCol = Nothing
     End Sub
@@ -82,7 +82,7 @@ Imports System.Web
     End Function
 
     Protected Overrides Sub Finalize()
-        Class_Terminate_Renamed()
+        Class_Terminate()
         MyBase.Finalize()
     End Sub
 

@@ -72,17 +72,17 @@ IndexMistake:   ' creates a new form input with name equal to the index and adds
     End Function
 
 #Region "Class Events"
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mvarFormInput = New Collection
         Expire.CheckExpire()
     End Sub
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mvarFormInput = Nothing
     End Sub
 #End Region

@@ -65,7 +65,7 @@ Public Class cFormValue : Implements IEnumerable
     End Function
 
 #Region "Class Events"
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mvarValues = New Collection
         ' Expiry is checked on every creation, not only at page start.
         Expire.CheckExpire()
@@ -73,10 +73,10 @@ Public Class cFormValue : Implements IEnumerable
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mvarValues = Nothing
     End Sub
 #End Region

@@ -9,7 +9,7 @@ Imports VB = Microsoft.VisualBasic
 	
 	''' <summary>
 	''' Slot offsets added to the array's lower bound; the order must match the initial array built
-	''' in Class_Initialize_Renamed.
+	''' in Class_Initialize.
 	''' </summary>
 	Private Const PROGRESS_TIMERSTART As Short = 0 'timer start
 	Private Const PROGRESS_TOTALBYTES As Short = 1 'total directory bytes
@@ -257,7 +257,7 @@ Imports VB = Microsoft.VisualBasic
         CheckExpire(myScriptingContext)
     End Function
 
-	Private Sub Class_Initialize_Renamed()
+	Private Sub Class_Initialize()
         ' Default pool of 500 IDs; PoolSize can only raise it.
         mvarPoolSize = 500
 		mvarAppPrefix = "AFPROGRESSBAR"
@@ -268,7 +268,7 @@ Imports VB = Microsoft.VisualBasic
 	Public Sub New()
 		MyBase.New()
 		' GetID stores mvarArr under the new ID, so the array must exist before GetID is called.
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
 	
 End Class
