@@ -96,7 +96,7 @@ Public Class Computer
     Public Sub Impersonate(ByRef User As Object, ByRef Password As Object, ByRef Domain As Object, Optional ByRef LoginType As Object = Nothing)
         'dynamic binding introduces a significant performance overhead - avoid it!
         Dim objFileIO As New FileIO
-        Dim iMessage As String
+        Dim sMessage As String
         ' This check runs before the error handler is armed, so error 9033 reaches the caller as
         ' raised.
         If Not CheckImpersonate() Then
@@ -118,15 +118,15 @@ vbErrHandler:   ' Error-handling routines.
         iResult = Err.Number
         ' Negative COM error numbers keep only their low 16 bits, so &H80070005 becomes 5.
         If iResult < 0 Then iResult = iResult And &HFFFF
-        iMessage = Err.Description
+        sMessage = Err.Description
         On Error GoTo 0
-        Err.Raise(iResult, , iMessage)
+        Err.Raise(iResult, , sMessage)
     End Sub
 
     Public Sub EndImpersonate()
         'dynamic binding introduces a significant performance overhead - avoid it!
         Dim objFileIO As New FileIO
-        Dim iMessage As String
+        Dim sMessage As String
         If Not CheckImpersonate() Then
             Err.Raise(9033, , "Access Denied")
         End If
@@ -139,9 +139,9 @@ vbErrHandler:   ' Error-handling routines.
         iResult = Err.Number
         ' Negative COM error numbers keep only their low 16 bits, so &H80070005 becomes 5.
         If iResult < 0 Then iResult = iResult And &HFFFF
-        iMessage = Err.Description
+        sMessage = Err.Description
         On Error GoTo 0
-        Err.Raise(iResult, , iMessage)
+        Err.Raise(iResult, , sMessage)
     End Sub
 
     ''' <summary>

@@ -222,7 +222,7 @@ ErrorHandler:
             Dim lExtra As Integer = 1
             On Error GoTo ErrorHandler
 
-            Dim lChunkID As Integer
+            Dim lFileSize As Integer
             Dim lFormCount As Integer
             Dim lFileIndex As Integer
             Dim eNumber As Integer
@@ -345,12 +345,12 @@ ErrorHandler:
                                 sValue = sKey
                                 'The ContentLength property returns the size of
                                 'the file being uploaded
-                                lChunkID = ScriptContext.gRequest.Files.Item(sFiles(lFileIndex)).ContentLength
+                                lFileSize = ScriptContext.gRequest.Files.Item(sFiles(lFileIndex)).ContentLength
                                 vTag = ScriptContext.gRequest.Files.AllKeys(lFileIndex)
 
                                 On Error GoTo ErrorHandler
 
-                                If lChunkID > mvarMaxFileSize And mvarMaxFileSize <> -1 Then
+                                If lFileSize > mvarMaxFileSize And mvarMaxFileSize <> -1 Then
 
                                     Cleanup()
 
@@ -483,11 +483,11 @@ ErrorHandler:
                                     TraceLog(mvarTraceHandle, "File " & vTag & " saved as " & f.File.Name)
                                     If Not mvarProgressBar Is Nothing Then
                                         mvarProgressBar.CurrentFile = sValue
-                                        mvarProgressBar.TotalFileBytes = lChunkID
-                                        mvarProgressBar.CurrentFileBytes = lChunkID
+                                        mvarProgressBar.TotalFileBytes = lFileSize
+                                        mvarProgressBar.CurrentFileBytes = lFileSize
                                         mvarProgressBar.CurrentBytes = lTotalFilesSize
                                     End If
-                                    lChunkID = 0
+                                    lFileSize = 0
                                     mvarFormInputs.Add(f, vTag)
                                     sName = CStr(vTag)
 

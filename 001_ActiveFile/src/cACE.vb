@@ -127,13 +127,13 @@ Public Class cACE : Implements IEnumerable
         Dim iError As Integer
         Dim sDescription As String
         Dim ThisACE As ACE
-        Dim objDelACE As New FileIO ' this should go in fileIO
+        Dim fio As New FileIO
         On Error GoTo vbErrHandler
         ThisACE = mCol.Item(vntIndexKey)
         ' The revoke runs before the entry leaves the collection. If it fails, the handler raises
         ' and the entry stays.
         If mvarLoadInProgress = False Then
-            objDelACE.RevokeAccess(mvarFileName, ThisACE.TrusteeName)
+            fio.RevokeAccess(mvarFileName, ThisACE.TrusteeName)
         End If
         mCol.Remove(vntIndexKey)
         ' Outside a load the owner is told to reset its entries, as in Add.

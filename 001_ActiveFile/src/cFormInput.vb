@@ -11,8 +11,8 @@ Public Class cFormInput : Implements IEnumerable
     ''' </summary>
     Friend Function fExists(ByRef vIndex As Object) As Boolean
         On Error Resume Next
-        Dim foo As FormInput
-        foo = mvarFormInput.Item(vIndex)
+        Dim oFormInput As FormInput
+        oFormInput = mvarFormInput.Item(vIndex)
         If Err.Number = 0 Then
             fExists = True
         Else

@@ -51,8 +51,8 @@ namespace VB
           {
             string sUploadPath = MyTempDir.Path;
             int iUploadMode = 2;
-            bool bUploadFlag = false;
-            MyPost.Upload(ref sUploadPath, ref iUploadMode, ref bUploadFlag);
+            bool bCheckMacBinary = false;
+            MyPost.Upload(ref sUploadPath, ref iUploadMode, ref bCheckMacBinary);
             MyTempDir.Path = sUploadPath;
 
             // Redirect back to the return page
