@@ -81,36 +81,35 @@ Public Class ACE
 	''' </summary>
 	Friend Function NTPermissionsToAF(ByRef lNTPerm As Integer) As AF_PERMISSIONS
 		Dim nRtn As AF_PERMISSIONS
-		Dim tmpNT As NT_PERMISSIONS
 
 		nRtn = AF_PERMISSIONS.AF_PERMIT_NONE
 
 		' Full access is tested first because it contains all the other masks. For example,
 		' 0x1F01FF gives 0x3F and the single checks are skipped.
-		If (lNTPerm And NT_PERMISSIONS.NT_FULLACCESS) = tmpNT.NT_FULLACCESS Then
+		If (lNTPerm And NT_PERMISSIONS.NT_FULLACCESS) = NT_PERMISSIONS.NT_FULLACCESS Then
 			nRtn = AF_PERMISSIONS.AF_PERMIT_FULLCONTROL
 		Else
-			If (lNTPerm And tmpNT.NT_SA_READ) = tmpNT.NT_SA_READ Then
+			If (lNTPerm And NT_PERMISSIONS.NT_SA_READ) = NT_PERMISSIONS.NT_SA_READ Then
 				nRtn = nRtn Or AF_PERMISSIONS.AF_PERMIT_READ
 			End If
 
-			If (lNTPerm And tmpNT.NT_SA_WRITE) = tmpNT.NT_SA_WRITE Then
+			If (lNTPerm And NT_PERMISSIONS.NT_SA_WRITE) = NT_PERMISSIONS.NT_SA_WRITE Then
 				nRtn = nRtn Or AF_PERMISSIONS.AF_PERMIT_WRITE
 			End If
 
-			If (lNTPerm And tmpNT.NT_SA_EXECUTE) = tmpNT.NT_SA_EXECUTE Then
+			If (lNTPerm And NT_PERMISSIONS.NT_SA_EXECUTE) = NT_PERMISSIONS.NT_SA_EXECUTE Then
 				nRtn = nRtn Or AF_PERMISSIONS.AF_PERMIT_EXECUTE
 			End If
 
-			If (lNTPerm And tmpNT.NT_SA_DELETE) = tmpNT.NT_SA_DELETE Then
+			If (lNTPerm And NT_PERMISSIONS.NT_SA_DELETE) = NT_PERMISSIONS.NT_SA_DELETE Then
 				nRtn = nRtn Or AF_PERMISSIONS.AF_PERMIT_DELETE
 			End If
 
-			If (lNTPerm And tmpNT.NT_SA_TOWNER) = tmpNT.NT_SA_TOWNER Then
+			If (lNTPerm And NT_PERMISSIONS.NT_SA_TOWNER) = NT_PERMISSIONS.NT_SA_TOWNER Then
 				nRtn = nRtn Or AF_PERMISSIONS.AF_PERMIT_CHANGEOWNER
 			End If
 
-			If (lNTPerm And tmpNT.NT_SA_CPERM) = tmpNT.NT_SA_CPERM Then
+			If (lNTPerm And NT_PERMISSIONS.NT_SA_CPERM) = NT_PERMISSIONS.NT_SA_CPERM Then
 				nRtn = nRtn Or AF_PERMISSIONS.AF_PERMIT_CHANGEPERMISSIONS
 			End If
 		End If
@@ -244,10 +243,8 @@ Public Class ACE
 		Set(ByVal Value As ActiveFile.ACE.AF_INHERITS)
             On Error GoTo ErrHandler
 
-            Dim fio As Ellebex.FileIO
+            Dim fio As New Ellebex.FileIO
 
-
-            fio = New Ellebex.FileIO
             ' Inheritance is written only for directories.
             If Not mvarLoadInProgress And mvarIsDir Then
                 fio.SetAccess(mvarFileName, mvarTrusteeName, AFInheritanceToNT(Value), 9)
@@ -256,8 +253,7 @@ Public Class ACE
             ' This is stored only after the write succeeds, so a failed write keeps the old value.
             mvarInheritance = Value
 
-            ' This stops the normal path from falling into the handler.
-            If True Then Exit Property
+            Exit Property
 
 ErrHandler:
             Dim ErrorNumber As Integer
@@ -285,9 +281,8 @@ ErrHandler:
 		Set(ByVal Value As ActiveFile.ACE.AF_PERMISSIONS)
             On Error GoTo ErrHandler
 
-            Dim fio As Ellebex.FileIO
+            Dim fio As New Ellebex.FileIO
 
-            fio = New Ellebex.FileIO
             If Not mvarLoadInProgress Then
                 ' No permissions means an explicit deny, not a grant with an empty mask.
                 If Value = AF_PERMISSIONS.AF_PERMIT_NONE Then
@@ -299,7 +294,7 @@ ErrHandler:
 
             mvarPermissions = Value
 
-            If True Then Exit Property
+            Exit Property
 
 ErrHandler:
             Dim ErrorNumber As Integer

@@ -61,7 +61,6 @@ Public Class Computer
         Get
             Dim iResult As Integer
             Dim sBuffer As String
-            Dim i As Integer
             ' The buffer holds 256 null characters while 255 is passed as its size. The name is
             ' cut at the first null.
             sBuffer = New String(Chr(0), 256)
@@ -77,7 +76,6 @@ Public Class Computer
     Public ReadOnly Property ComputerName() As String
         Get
             Dim sBuffer As String
-            Dim i As Integer
             Dim iRet As Integer
             sBuffer = New String(Chr(0), 256)
             iRet = GetComputerName(sBuffer, 255)

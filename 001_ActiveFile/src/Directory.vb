@@ -126,7 +126,6 @@ Option Explicit On
 				End While
 			End If
 			mvarInited = False
-			mvarACEs = Nothing
 			mvarACEs = New cACE
 			mvarACEsInited = False
 		End Set
@@ -274,7 +273,6 @@ Option Explicit On
 		Dim strName As String
 		Dim objFile As File
 		If mvarInited Then
-			mvarFiles = Nothing
 			mvarFiles = New cFiles
 		End If
 		mvarInited = False
@@ -325,7 +323,6 @@ Option Explicit On
 			For I = 1 To mvarFiles.Count
 				objFiles.Add(mvarFiles.Item(B(I)), mvarFiles.Item(B(I)).Name, 0, 0)
 			Next I
-			mvarFiles = Nothing
 			mvarFiles = objFiles
 		End If
 		mvarInited = True
@@ -344,29 +341,29 @@ Err_List:
 		Dim objDataCol As DataColumn
 		' Dir Or File
 		objDataCol = New DataColumn
-		objDataCol.DataType = System.Type.GetType("System.String")
+		objDataCol.DataType = GetType(String)
 		objDataCol.ColumnName = "FType"
 		objTable.Columns.Add(objDataCol)
 		' Extension
 		objDataCol = New DataColumn
-		objDataCol.DataType = System.Type.GetType("System.String")
+		objDataCol.DataType = GetType(String)
 		objDataCol.ColumnName = "FExt"
 		objTable.Columns.Add(objDataCol)
 		' Name
 		objDataCol = New DataColumn
-		objDataCol.DataType = System.Type.GetType("System.String")
+		objDataCol.DataType = GetType(String)
 		objDataCol.ColumnName = "FName"
 		objTable.Columns.Add(objDataCol)
 		' CreationTime
 		objDataCol = New DataColumn
-		objDataCol.DataType = System.Type.GetType("System.String")
+		objDataCol.DataType = GetType(String)
 		objDataCol.ColumnName = "FDate"
 		objTable.Columns.Add(objDataCol)
 		' Size
 		objDataCol = New DataColumn
 		' File lengths are written here, as Int64 for files over 2 GB. Directory rows leave this
 		' column DBNull.
-		objDataCol.DataType = System.Type.GetType("System.Int64")
+		objDataCol.DataType = GetType(Int64)
 		objDataCol.ColumnName = "FSize"
 		objTable.Columns.Add(objDataCol)
 	End Sub
@@ -450,7 +447,6 @@ Err_List:
 		List()
 
 		' Reset ACL
-		mvarACEs = Nothing
 		mvarACEs = New cACE
 		mvarACEsInited = False
 		Exit Sub
@@ -485,7 +481,6 @@ Err_Refresh:
 		List()
 
 		' Reset ACL
-		mvarACEs = Nothing
 		mvarACEs = New cACE
 		mvarACEsInited = False
 		Exit Sub
@@ -578,7 +573,6 @@ Err_CreateTempCLR:
 		List()
 
 		' Reset ACL
-		mvarACEs = Nothing
 		mvarACEs = New cACE
 		mvarACEsInited = False
 		Exit Sub
@@ -647,7 +641,6 @@ Delete_Again:
 		End If
 
 		' Reset ACL
-		mvarACEs = Nothing
 		mvarACEs = New cACE
 		mvarACEsInited = False
 		Exit Sub
@@ -691,7 +684,6 @@ Err_Delete:
 		List()
 
 		' Reset ACL
-		mvarACEs = Nothing
 		mvarACEs = New cACE
 		mvarACEsInited = False
 		Exit Sub
@@ -732,7 +724,6 @@ Err_Create:
 		List()
 
 		' Reset ACL
-		mvarACEs = Nothing
 		mvarACEs = New cACE
 		mvarACEsInited = False
 		Exit Sub
@@ -774,9 +765,7 @@ Rename:
 		' folder path.
 		oldpath = Left(mvarPhysicalName, Len(mvarPhysicalName) - 1)
 		newpath = Win32.GetPhysicalPath(CStr(Path), True)
-		If Not (Right(newpath, 1) = "\" Or Right(newpath, 1) = "/") Then
-			newpath = newpath
-		Else
+		If Right(newpath, 1) = "\" Or Right(newpath, 1) = "/" Then
 			newpath = Left(newpath, Len(newpath) - 1)
 		End If
 		Rename(oldpath, newpath)
@@ -793,7 +782,6 @@ Rename:
 		List()
 
 		' Reset ACL
-		mvarACEs = Nothing
 		mvarACEs = New cACE
 		mvarACEsInited = False
 		Exit Sub
@@ -803,7 +791,7 @@ Err_Rename:
 		Dim objErrDescription As String = Err.Description
 		If i = 0 Then
 			' A single retry after DoEvents. The error is cleared first so the retry starts clean.
-			i = CShort(i + 1)
+			i = i + 1
 			System.Windows.Forms.Application.DoEvents()
 			Err.Clear()
 			GoTo Rename

@@ -120,7 +120,7 @@ Imports Microsoft.Win32
             On Error GoTo ErrorHandler
 
             mvarDumpFile = Value
-            mvarDumpHandle = CShort(FreeFile())
+            mvarDumpHandle = FreeFile()
             FileOpen(mvarDumpHandle, mvarDumpFile.Name, OpenMode.Binary, OpenAccess.Write)
             Exit Property
 ErrorHandler:
@@ -186,11 +186,6 @@ ErrorHandler:
         saTemp = Split(sContentType, ";", , CompareMethod.Binary)
 
         If saTemp(0).ToString <> "multipart/form-data" Then
-            Dim sError As String
-            sError = "Post.GetFormInputs - Content type of request is " & _
-                """" & saTemp(0).ToString & """" & _
-                " instead of " & """multipart/form-data"""
-
             isMultiPartContentType = False
         Else
             isMultiPartContentType = True
@@ -456,13 +451,13 @@ ErrorHandler:
                                     'fSetFile is a friend function which doesn't
                                     'show as a property, yet can be used here.
 
-                                    f.fSetFile(CObj(oFile))
+                                    f.fSetFile(oFile)
                                     f.fSetValue(sValue)
                                     f.fContentType(GetMimeType(sCFKey))
 
                                     If mvarFileMethod <> AF_UPLOAD_TYPE.AF_UPLOAD_INMEMORY Then
 
-                                        iPFH = CShort(FreeFile())
+                                        iPFH = FreeFile()
                                         f.File.InMemory = False
                                         If mvarbCheckMacBinary Then
                                             System.IO.File.WriteAllBytes(oFile.Name, MacBinDataFork(System.IO.File.ReadAllBytes(oFile.Name)))
@@ -511,7 +506,7 @@ ErrorHandler:
                             'set content type of the current form input
 
                             If sName <> "" Then
-                                f = CType(mvarFormInputs.Item(sName), FormInput)
+                                f = mvarFormInputs.Item(sName)
                                 f.fContentType(sKey)
                             End If
 
@@ -521,7 +516,7 @@ ErrorHandler:
                 'end whatever file is open
                 If iPFH <> 0 Then
                     If mvarFileMethod <> AF_UPLOAD_TYPE.AF_UPLOAD_INMEMORY Then
-                        FileClose(CInt(iPFH))
+                        FileClose(iPFH)
                         f = mvarFormInputs.Item(sName)
                         f.File.Refresh()
 
@@ -540,14 +535,14 @@ ErrorHandler:
 
             If mvarDumpHandle <> 0 Then
                 FilePut(mvarDumpHandle, RawBody())
-                FileClose(CInt(mvarDumpHandle))
+                FileClose(mvarDumpHandle)
                 mvarDumpHandle = 0
             End If
 
 
             'make sure our vars are nothing
             oFile = Nothing
-            FileClose(CInt(iPFH))
+            FileClose(iPFH)
 
             TraceLogClose(mvarTraceHandle)
             mvarTraceHandle = 0
@@ -563,11 +558,11 @@ ErrorHandler:
             On Error Resume Next
             'close file handles
             If mvarDumpHandle <> 0 Then
-                FileClose(CInt(mvarDumpHandle))
+                FileClose(mvarDumpHandle)
             End If
 
             If iPFH <> 0 And mvarFileMethod <> AF_UPLOAD_TYPE.AF_UPLOAD_INMEMORY Then
-                FileClose(CInt(iPFH))
+                FileClose(iPFH)
             End If
 
             TraceLogClose(mvarTraceHandle)
@@ -730,7 +725,6 @@ ErrorHandler:
         Dim sExt As String
         Dim oTemp As RegistryKey
         Dim sType As String
-        Dim sDefault As String
 
         'extract extension.
         'Search from right because there may be
@@ -762,8 +756,7 @@ ErrorHandler:
         End If
 
         If sType = Nothing Then
-            sDefault = "application/unknown"
-            GetMimeType = sDefault
+            GetMimeType = "application/unknown"
         Else
             GetMimeType = sType
         End If

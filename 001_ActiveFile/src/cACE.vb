@@ -104,7 +104,6 @@ Public Class cACE : Implements IEnumerable
         ' The entry shares the collection's load flag only while it is being set up.
         NewACE.fSetLoadInProgress(False)
         Add = NewACE
-        NewACE = Nothing
     End Function
 
     Default Public ReadOnly Property Item(ByVal vntIndexKey As Object) As ACE

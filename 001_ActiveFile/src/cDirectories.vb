@@ -21,8 +21,6 @@ Public Class cDirectories : Implements IEnumerable
 
         'return the object created
         Add = objNewMember
-        ' This only drops the local reference; the collection still holds the object.
-        objNewMember = Nothing
     End Function
 
     ''' <summary>

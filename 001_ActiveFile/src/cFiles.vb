@@ -10,26 +10,21 @@ Imports System.Web
     Public Sub Add(ByRef objFile As File, Optional ByRef sKey As String = "", _
                    Optional ByRef iBefore As Integer = 0, Optional ByRef iAfter As Integer = 0)
 
-        Dim objNewMember As File
-
-        objNewMember = objFile
-
-
         If Len(sKey) = 0 Then
             If iBefore = 0 And iAfter = 0 Then
-                mCol.Add(objNewMember)
+                mCol.Add(objFile)
             ElseIf iBefore = 0 Then
-                mCol.Add(objNewMember, , , iAfter)
+                mCol.Add(objFile, , , iAfter)
             Else
-                mCol.Add(objNewMember, , iBefore)
+                mCol.Add(objFile, , iBefore)
             End If
         Else
             If iBefore = 0 And iAfter = 0 Then
-                mCol.Add(objNewMember, sKey)
+                mCol.Add(objFile, sKey)
             ElseIf iBefore = 0 Then
-                mCol.Add(objNewMember, sKey, , iAfter)
+                mCol.Add(objFile, sKey, , iAfter)
             Else
-                mCol.Add(objNewMember, sKey, iBefore)
+                mCol.Add(objFile, sKey, iBefore)
             End If
         End If
     End Sub

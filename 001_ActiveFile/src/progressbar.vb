@@ -235,7 +235,7 @@ Imports VB = Microsoft.VisualBasic
         End If
 
         'Get next available application buffer
-        mvarProgressBarID = CStr(mvarAppPrefix & ScriptContext.gApplication.Application.Item(mvarAppPrefix + "NEXT"))
+        mvarProgressBarID = mvarAppPrefix & ScriptContext.gApplication.Application.Item(mvarAppPrefix + "NEXT")
 
         'increment next counter
         ScriptContext.gApplication.Application.Item(mvarAppPrefix + "NEXT") += 1

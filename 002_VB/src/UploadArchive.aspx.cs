@@ -72,7 +72,7 @@ namespace VB
 
         sZipFile = sZipDir + "\\" + sZipFile;
 
-        Mydir.Path = (string) sZipDir;
+        Mydir.Path = sZipDir;
 
         // The "File" form input can be saved to any directory specified in the
         // MyTempDir.Path property. If necessary the "Post" component will
