@@ -185,13 +185,13 @@ Module Win32
         ' Determine the size and type of data to be read
         lrc = RegQueryValueExNULL(lhKey, szValueName, 0&, lType, 0&, cch)
 
-        If lrc <> 0 Then Error 5
+        If lrc <> ERROR_SUCCESS Then Error 5
         Select Case lType
             ' For strings
             Case REG_SZ
                 sDataString = New String(Chr(0), cch)
                 lrc = RegQueryValueExString(lhKey, szValueName, 0&, lType, sDataString, cch)
-                If lrc = 0 Then
+                If lrc = ERROR_SUCCESS Then
                     vValue = Left$(sDataString, cch)
                 Else
                     vValue = Nothing
@@ -199,7 +199,7 @@ Module Win32
                 ' For DWORDS
             Case REG_DWORD
                 lrc = RegQueryValueExLong(lhKey, szValueName, 0&, lType, lDataLR, cch)
-                If lrc = 0 Then vValue = lDataLR
+                If lrc = ERROR_SUCCESS Then vValue = lDataLR
             Case Else
                 ' all other data types not supported
                 lrc = -1

@@ -50,7 +50,7 @@ namespace VB
           try
           {
             string sUploadPath = MyTempDir.Path;
-            int iUploadMode = 2;
+            int iUploadMode = (int)Post.AF_UPLOAD_TYPE.AF_UPLOAD_MAKEVERSIONS;
             bool bCheckMacBinary = false;
             MyPost.Upload(ref sUploadPath, ref iUploadMode, ref bCheckMacBinary);
             MyTempDir.Path = sUploadPath;

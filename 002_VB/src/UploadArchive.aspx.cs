@@ -80,7 +80,7 @@ namespace VB
         // NOTE: Make sure to give the directory and filename a semi-random name!
         //       Default behavior overwrites same name files, "by Design"
         string sUploadPath = Mydir.Path;
-        int iUploadMode = 2;
+        int iUploadMode = (int)Post.AF_UPLOAD_TYPE.AF_UPLOAD_MAKEVERSIONS;
         bool bFirstOption = false;
         MyPost.Upload(ref sUploadPath, ref iUploadMode, ref bFirstOption);
         Mydir.Path = sUploadPath;

@@ -86,7 +86,7 @@ namespace VB
         // Save the posted file in the temporary directory that DownloadFromDB reads
         MyPost = new Post();
         string sUploadPath = "c:\\briefcase\\temp\\";
-        int iUploadMode = 2;
+        int iUploadMode = (int)Post.AF_UPLOAD_TYPE.AF_UPLOAD_MAKEVERSIONS;
         bool bCheckMacBinary = false;
         MyPost.Upload(ref sUploadPath, ref iUploadMode, ref bCheckMacBinary);
         MyFile = MyPost.FormInputsCLR["FILE"].File;
