@@ -316,7 +316,7 @@ namespace VB
         // The session's own directory under the upload root
         private string SessionRoot()
         {
-            return Server.MapPath(sRootpath) + "\\" + Session["mydir"];
+            return Server.MapPath(sRootpath) + "\\" + Session["Mydir"];
         }
 
         // Returns true if the path lies within the session's own directory under the upload root
